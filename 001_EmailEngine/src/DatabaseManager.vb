@@ -11,6 +11,7 @@ Public Class DatabaseManager
 	Private _SQLUser As String
 	Private _SQLPW As String
 	Private _Version As String
+	Private _Transaction As SqlTransaction
 #End Region
 
 #Region " Constructors "
@@ -138,7 +139,7 @@ Public Class DatabaseManager
 	Public Sub BulkInsert(ByVal dt As DataTable, ByVal table As String)
 		Dim bcp As SqlBulkCopy
 		If Not SetupSelectCommand("", True, False) Then Exit Sub
-		bcp = New SqlBulkCopy(_SQLData.SelectCommand.Connection)
+		bcp = New SqlBulkCopy(_SQLData.SelectCommand.Connection, SqlBulkCopyOptions.Default, _Transaction)
 		bcp.DestinationTableName = table
 		bcp.WriteToServer(dt)
 	End Sub
@@ -310,6 +311,18 @@ Public Class DatabaseManager
 			_SQLData.Update(ds)
 		End If
 	End Sub
+	Public Sub BeginTransaction()
+		If Not SetupSelectCommand("", True) Then Exit Sub
+		_Transaction = _SQLData.SelectCommand.Connection.BeginTransaction()
+	End Sub
+	Public Sub CommitTransaction()
+		_Transaction.Commit()
+		_Transaction = Nothing
+	End Sub
+	Public Sub RollbackTransaction()
+		_Transaction.Rollback()
+		_Transaction = Nothing
+	End Sub
 	Public Sub ResetConnection()
 		SetupSelectCommand("", False, True)
 	End Sub
@@ -360,6 +373,7 @@ Public Class DatabaseManager
 					Throw ex
 				End If
 			End Try
+			_SQLData.SelectCommand.Transaction = _Transaction
 			_SQLData.SelectCommand.CommandText = cmd
 			Return True
 		Catch ex As Exception

@@ -11,7 +11,7 @@ namespace MelroVex.PdfUtil {
     /// last command built. Every method replaces the shared cmd field, so one instance must not run
     /// two calls at once.
     /// </summary>
-    internal class DataManager : IDataManager {
+    internal class SqlDataManager : IDisposable {
         /// <summary>
         /// Stays null until BeginTransaction runs. Commands that attach it before then run outside
         /// any transaction.
@@ -24,7 +24,7 @@ namespace MelroVex.PdfUtil {
         /// When both UserName and Password are empty, Windows integrated security is used. If
         /// either one has a value, SQL authentication is used with both values as given.
         /// </summary>
-        public DataManager(string ServerName, string DatabaseName, string UserName = "", string Password = "") {
+        public SqlDataManager(string ServerName, string DatabaseName, string UserName = "", string Password = "") {
             SqlConnectionStringBuilder builder = new SqlConnectionStringBuilder();
             builder.DataSource = ServerName;
             builder.InitialCatalog = DatabaseName;
@@ -89,8 +89,7 @@ namespace MelroVex.PdfUtil {
                 if (reader.Read()) {
                     pdfData.Pdf = (byte[])reader.GetValue(0);
                     // GetInt32 throws if PageNumber or PageCount is NULL in the database.
-                    pdfData.PageNumber = reader.GetInt32(1);
-                    pdfData.PageCount = reader.GetInt32(2);
+                    pdfData.Details.Add(new PdfDetailRow(CheckLogID, reader.GetInt32(1), reader.GetInt32(2)));
                 }
             }
                 
@@ -595,8 +594,7 @@ namespace MelroVex.PdfUtil {
                 pdfData = new PdfDataRow();
                 if (reader.Read()) {
                     pdfData.Pdf = (byte[])reader.GetValue(0);
-                    pdfData.PageNumber = reader.GetInt32(1);
-                    pdfData.PageCount = reader.GetInt32(2);
+                    pdfData.Details.Add(new PdfDetailRow(InvoiceNumber, reader.GetInt32(1), reader.GetInt32(2)));
                 }
             }
 
@@ -986,8 +984,7 @@ namespace MelroVex.PdfUtil {
                 pdfData = new PdfDataRow();
                 if (reader.Read()) {
                     pdfData.Pdf = (byte[])reader.GetValue(0);
-                    pdfData.PageNumber = reader.GetInt32(1);
-                    pdfData.PageCount = reader.GetInt32(2);
+                    pdfData.Details.Add(new PdfDetailRow(W2ID, reader.GetInt32(1), reader.GetInt32(2)));
                 }
             }
 
@@ -1413,7 +1410,7 @@ namespace MelroVex.PdfUtil {
     /// Holds the connection settings and creates a new DataManager, and therefore a new open
     /// connection, on each call.
     /// </summary>
-    internal class DataFactory : IDataFactory {
+    public class DataFactory : IDataFactory {
         private string serverName;
         private string databaseName;
         private string userName;
@@ -1432,62 +1429,33 @@ namespace MelroVex.PdfUtil {
         }
     }
 
-    /// <summary>
-    /// Pdf is null when a lookup finds nothing. Details is filled only by the multi-invoice query.
-    /// The PageNumber and PageCount properties are filled only by the single lookups.
-    /// </summary>
-    public class PdfDataRow {
-        public byte[] Pdf { get; set; }
-        public int PageNumber { get; set; }
-        public int PageCount { get; set; }
-        public List<PdfDetailRow> Details { get; set; }
-
-        public PdfDataRow() {
-            Details = new List<PdfDetailRow>();
-        }
-    }
-
-    /// <summary>
-    /// ID holds the document key, the invoice number, and not the combined file ID.
-    /// </summary>
-    public class PdfDetailRow {
-        public int PageNumber { get; set; }
-        public int PageCount { get; set; }
-        public int ID { get; set; }
-    }
-
     public interface IDataManager : IDisposable {
         bool DoesPayCheckPDFTableExist();
         bool DoesInvoicePDFTableExist();
         PdfDataRow SelectInvoicePDFChunk(int InvoiceNumber);
         List<PdfDataRow> SelectInvoicePDFChunks(int[] InvoiceNumbers, bool ignoreInvalidInvoices);
-        byte[] SelectInvoicePDFFont(string name);
         void InsertInvoicePDFFont(byte[] Font, string name);
         void UpdateInvoicePDFFont(byte[] Font, string name);
         DataTable SelectExistingInvoicePDF();
         int InsertInvoicePDF(byte[] PDF, int PageCount, string userName);
-        int InsertInvoicePDF(byte[] PDF, int PageCount, string userName, int pdfID);
         int UpdateInvoicePDF(byte[] PDF, int PageCount, int InvoicePDFID, int LastPageCount, string userName, int nextInvoicePDFID);
         DataTable SelectOldInvoicePDFs(int quantity);
-        byte[] SelectOldInvoicePDF(int InvoiceNumber);
         int CountOfOldInvoicePDFs();
         void DeleteOldInvoicePDF(int InvoiceNumber);
         DataTable SelectAllInvoicePDFFonts();
-        DataTable SelectInvoicePDFFonts(List<string> fonts);
+        DataTable SelectInvoicePDFFonts(string FontsUsed);
         bool DoesW2PDFTableExist();
         PdfDataRow SelectW2PDFChunk(int W2ID);
-        byte[] SelectW2PDFFont(string name);
         void InsertW2PDFFont(byte[] Font, string name);
         void UpdateW2PDFFont(byte[] Font, string name);
         DataTable SelectExistingW2PDF();
         int InsertW2PDF(byte[] PDF, int PageCount, string userName);
         int UpdateW2PDF(byte[] PDF, int PageCount, int W2PDFID, int LastPageCount, string userName, int nextW2Max);
         DataTable SelectOldW2PDFs(int quantity);
-        byte[] SelectOldW2PDF(int W2ID);
         int CountOfOldW2PDFs();
         void DeleteOldW2PDF(int W2ID);
         DataTable SelectAllW2PDFFonts();
-        DataTable SelectW2PDFFonts(List<string> fonts);
+        DataTable SelectW2PDFFonts(string FontsUsed);
         void CreateCheckLogIDTempTable();
         void FillCheckLogIDTempTable(DataTable table);
         void CreateInvoiceNumberTempTable();
@@ -1495,20 +1463,16 @@ namespace MelroVex.PdfUtil {
         void CreateW2IDTempTable();
         void FillW2IDTempTable(DataTable table);
         PdfDataRow SelectPayCheckPDFChunk(int CheckLogID);
-        byte[] SelectPayCheckPDFFont(string name);
         void InsertPayCheckPDFFont(byte[] Font, string name);
         void UpdatePayCheckPDFFont(byte[] Font, string name);
         DataTable SelectExistingPayCheckPDF();
         int InsertPayCheckPDF(byte[] PDF, int PageCount, int BatchID, string userName);
-        int InsertPayCheckPDF(byte[] PDF, int PageCount, int BatchID, string userName, int pdfID);
         int UpdatePayCheckPDF(byte[] PDF, int PageCount, int BatchID, int ID, int LastPageCount, string userName, int nextPayCheckPDFID);
-        DataTable SelectOldPayCheckPDFs(int quantity);
         byte[] SelectOldPayCheckPDF(int CheckLogID);
         int CountOfOldPayCheckPDFs();
-        void DeleteOldPayCheckPDF(int CheckLogID);
         void DeleteOldPDFsInBatch(int batchID);
         DataTable SelectAllPayCheckPDFFonts();
-        DataTable SelectPayCheckPDFFonts(List<string> fonts);
+        DataTable SelectPayCheckPDFFonts(string FontsUsed);
         DataTable SelectBatchesThatHavePDFs();
         DataTable SelectCheckLogIDsForBatch(int batchID);
         void BeginTransaction();

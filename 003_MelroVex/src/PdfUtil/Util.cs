@@ -90,7 +90,7 @@ namespace MelroVex.PdfUtil {
                                         pdfo.Info.Title = "Pay Check";
                                         pdfo.Info.Creator = "WinTeam";
                                         pdfo.Info.Author = "WinTeam";
-                                        pdfo.Info.Producer = "WinTeam";
+                                        pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                                     } else {
                                         // The decoded stream is closed once PdfReader has loaded
                                         // it. From here on, pdfByteStream being not null only
@@ -146,7 +146,7 @@ namespace MelroVex.PdfUtil {
                                         // ID is stored as a /CheckLogID page entry. Extraction
                                         // looks for that entry.
                                         ReplaceItemInPage(pdf.Pages[j], "CheckLogID", lastItem);
-                                        pdfo.Pages.Add(pdf.Pages[j++]);
+                                        pdfo.Pages.Add(pdf.Pages[j++]).Elements["/CheckLogID"] = new PdfInteger(lastItem);
                                         newPageCount = pdfo.PageCount;
                                         if (StatusChanged != null) {
                                             StatusChanged("BatchID: " + BatchNumber + " (" + pdfCount + " of " + Amount + ") Processed " + j + " page(s) of " + pdf.PageCount);
@@ -275,7 +275,7 @@ namespace MelroVex.PdfUtil {
                                     pdfo.Info.Title = "Pay Check";
                                     pdfo.Info.Creator = "WinTeam";
                                     pdfo.Info.Author = "WinTeam";
-                                    pdfo.Info.Producer = "WinTeam";
+                                    pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                                 } else {
                                     pdfByteStream.Close();
                                     pdfByteStream.Dispose();
@@ -403,7 +403,7 @@ namespace MelroVex.PdfUtil {
                         pdf.Info.Title = "Paycheck";
                         pdf.Info.Creator = "WinTeam";
                         pdf.Info.Author = "WinTeam";
-                        pdf.Info.Producer = "WinTeam";
+                        pdf.Info.Elements.SetString("/Producer", "WinTeam");
 
                         AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, rp.PageNumber, rp.PageCount, "CheckLogID");
                         // The detail range can exist while no page in it carries this ID. That
@@ -444,7 +444,7 @@ namespace MelroVex.PdfUtil {
                         pdf.Info.Title = "Paycheck";
                         pdf.Info.Creator = "WinTeam";
                         pdf.Info.Author = "WinTeam";
-                        pdf.Info.Producer = "WinTeam";
+                        pdf.Info.Elements.SetString("/Producer", "WinTeam");
 
                         AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, rp.PageNumber, rp.PageCount, "CheckLogID");
                         if (pdf.PageCount == 0) {
@@ -496,7 +496,7 @@ namespace MelroVex.PdfUtil {
                                         pdfo.Info.Title = "Invoice";
                                         pdfo.Info.Creator = "WinTeam";
                                         pdfo.Info.Author = "WinTeam";
-                                        pdfo.Info.Producer = "WinTeam";
+                                        pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                                     } else {
                                         pdfByteStream.Close();
                                         pdfByteStream.Dispose();
@@ -533,7 +533,7 @@ namespace MelroVex.PdfUtil {
                                             invoiceNumberTable.Rows.Add(lastItem);
                                         }
                                         ReplaceItemInPage(pdf.Pages[j], "InvoiceNumber", lastItem);
-                                        pdfo.Pages.Add(pdf.Pages[j++]);
+                                        pdfo.Pages.Add(pdf.Pages[j++]).Elements["/InvoiceNumber"] = new PdfInteger(lastItem);
                                         newPageCount = pdfo.PageCount;
                                         if (StatusChanged != null) {
                                             StatusChanged("PDFs (" + pdfCount + " of " + Amount + ") Processed " + j + " page(s) of " + pdf.PageCount);
@@ -636,7 +636,7 @@ namespace MelroVex.PdfUtil {
                             pdfo.Info.Title = "Invoice";
                             pdfo.Info.Creator = "WinTeam";
                             pdfo.Info.Author = "WinTeam";
-                            pdfo.Info.Producer = "WinTeam";
+                            pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                         } else {
                             pdfByteStream.Close();
                             pdfByteStream.Dispose();
@@ -749,7 +749,7 @@ namespace MelroVex.PdfUtil {
                     pdf.Info.Title = "Invoice";
                     pdf.Info.Creator = "WinTeam";
                     pdf.Info.Author = "WinTeam";
-                    pdf.Info.Producer = "WinTeam";
+                    pdf.Info.Elements.SetString("/Producer", "WinTeam");
                     int iterator = 1;
                     if (InvoiceNumbers.Length == 1) {
                         // No null check is made here, so an unknown single number fails inside
@@ -814,7 +814,7 @@ namespace MelroVex.PdfUtil {
                     pdf.Info.Title = "Invoice";
                     pdf.Info.Creator = "WinTeam";
                     pdf.Info.Author = "WinTeam";
-                    pdf.Info.Producer = "WinTeam";
+                    pdf.Info.Elements.SetString("/Producer", "WinTeam");
                     int iterator = 1;
                     if (InvoiceNumbers.Length == 1) {
                         PdfDataRow rp = dm.SelectInvoicePDFChunk(InvoiceNumbers[0]);
@@ -892,7 +892,7 @@ namespace MelroVex.PdfUtil {
                                     pdfo.Info.Title = "Invoice";
                                     pdfo.Info.Creator = "WinTeam";
                                     pdfo.Info.Author = "WinTeam";
-                                    pdfo.Info.Producer = "WinTeam";
+                                    pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                                 } else {
                                     pdfByteStream.Close();
                                     pdfByteStream.Dispose();
@@ -929,7 +929,7 @@ namespace MelroVex.PdfUtil {
                                         w2IdTable.Rows.Add(lastItem);
                                     }
                                     ReplaceItemInPage(pdf.Pages[j], "W2ID", lastItem);
-                                    pdfo.Pages.Add(pdf.Pages[j++]);
+                                    pdfo.Pages.Add(pdf.Pages[j++]).Elements["/W2ID"] = new PdfInteger(lastItem);
                                     newPageCount = pdfo.PageCount;
                                     if (StatusChanged != null) {
                                         StatusChanged("Processed " + j + " page(s) of " + pdf.PageCount);
@@ -1028,7 +1028,7 @@ namespace MelroVex.PdfUtil {
                             pdfo.Info.Title = "Invoice";
                             pdfo.Info.Creator = "WinTeam";
                             pdfo.Info.Author = "WinTeam";
-                            pdfo.Info.Producer = "WinTeam";
+                            pdfo.Info.Elements.SetString("/Producer", "WinTeam");
                         } else {
                             pdfByteStream.Close();
                             pdfByteStream.Dispose();
@@ -1139,7 +1139,7 @@ namespace MelroVex.PdfUtil {
                         pdf.Info.Title = "W2";
                         pdf.Info.Creator = "WinTeam";
                         pdf.Info.Author = "WinTeam";
-                        pdf.Info.Producer = "WinTeam";
+                        pdf.Info.Elements.SetString("/Producer", "WinTeam");
                         AddPagesFromPDF(firstReportPdfDocument, pdf, W2ID, rp.PageNumber, rp.PageCount, "W2ID");
                         if (pdf.PageCount == 0) {
                             throw new Exception("Could not find associated PDF for this W2ID.");
