@@ -3,7 +3,7 @@ Imports System.ServiceProcess
 Module Monitor
     Private mobNotifyIcon As NotifyIcon
     Private WithEvents mobContextMenu As ContextMenu
-    Private WithEvents mobTimer As System.Timers.Timer
+    Private WithEvents mobTimer As System.Windows.Forms.Timer
 
     Private mobServiceController1 As System.ServiceProcess.ServiceController
     Private mobServiceController2 As System.ServiceProcess.ServiceController
@@ -117,9 +117,8 @@ Module Monitor
 
     'Set up the timer
     Private Sub SetUpTimer()
-        mobTimer = New System.Timers.Timer()
+        mobTimer = New System.Windows.Forms.Timer()
         With mobTimer
-            .AutoReset = True
             .Interval = 5000
             .Start()
         End With
@@ -668,7 +667,7 @@ Module Monitor
     End Sub
 
     'Timer interval elapsed
-    Public Sub mobTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles mobTimer.Elapsed
+    Public Sub mobTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles mobTimer.Tick
         GetServiceStatus()
     End Sub
 
