@@ -3,7 +3,7 @@
 # Ends with the line "N passed, N failed".
 set -u
 cd "$(dirname "$0")/.."
-pkgs="mono-complete xvfb xauth python3-aiosmtpd poppler-utils"
+pkgs="mono-complete xvfb xauth python3-aiosmtpd fonts-dejavu-core"
 if ! dpkg -s $pkgs >/dev/null 2>&1; then
   SUDO=""; [ "$(id -u)" -ne 0 ] && SUDO="sudo"
   $SUDO apt-get update -qq && DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq $pkgs >/dev/null || { echo "0 passed, 1 failed"; exit 1; }

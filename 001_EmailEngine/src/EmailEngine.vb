@@ -225,8 +225,12 @@ Public Class EmailEngine
                 If Not IsBlank(CustomMailUserName) Then Email.sender.Credentials = New System.Net.NetworkCredential(CustomMailUserName, CustomMailPassword)
                 Email.sender.Timeout = SMTPSocket.TIMEOUT
                 ' One connection per sender thread.
-                Email.sender.ServicePoint.ConnectionLimit = SendThreads
-                Email.sender.ServicePoint.MaxIdleTime = 10000
+                ' Mono's SmtpClient has no ServicePoint (NotImplementedException) and connects per Send.
+                Try
+                    Email.sender.ServicePoint.ConnectionLimit = SendThreads
+                    Email.sender.ServicePoint.MaxIdleTime = 10000
+                Catch ex As NotImplementedException
+                End Try
             End If
             Log.Logging = GetINIValue(toDecrypt, "LogToFile", "boolean", True)
             SMTPRecord.LOG_VERBOSE = GetINIValue(toDecrypt, "LogVerbose", "boolean", False)
@@ -561,7 +565,7 @@ Public Class EmailEngine
                     Loop
 
                     ' E-mails are queued only if the InProgress update succeeds.
-                    If mail.updateStatus(srv, Email.SendStatus.InProgress) Then
+                    If emails.Count > 0 AndAlso mail.updateStatus(srv, Email.SendStatus.InProgress) Then
                         'Add an EmailHeader and Email to the list.
                         SyncLock emailHeaderList
                             ' Hashtable.Add throws if pID is already present; that exception ends
