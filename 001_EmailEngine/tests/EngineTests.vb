@@ -66,12 +66,7 @@ Public Class EngineRuns
     ''' holds or a minute passes, stops it with exit.txt and returns its logs (main and senders').
     ''' </summary>
     Public Shared Function RunEngine(ByVal args As String, ByVal ini As String, ByVal done As Func(Of Boolean)) As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            If f.EndsWith(".dll") OrElse f.EndsWith(".exe") OrElse f.EndsWith(".config") Then File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
-        Next
-        File.WriteAllText(Path.Combine(dir, "EmailEngine.ini"), ini & vbCrLf & "ServerTimer=1000" & vbCrLf & "DelayAfterSending=0" & vbCrLf & File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EmailEngine.ini")))
+        Dim dir As String = CopyEngine(ini)
         Dim psi As New ProcessStartInfo("mono", "EmailEngine.exe /s " & args) With {.UseShellExecute = False, .WorkingDirectory = dir}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p As Process = Process.Start(psi)
@@ -85,6 +80,17 @@ Public Class EngineRuns
         Dim logs As String = String.Concat(Directory.GetFiles(dir, "*.txt").Select(Function(f) File.ReadAllText(f)))
         Directory.Delete(dir, True)
         Return logs
+    End Function
+
+    ''' <summary>A folder of its own holding the engine and its ini, the given lines first.</summary>
+    Public Shared Function CopyEngine(ByVal ini As String) As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            If f.EndsWith(".dll") OrElse f.EndsWith(".exe") OrElse f.EndsWith(".config") Then File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+        Next
+        File.WriteAllText(Path.Combine(dir, "EmailEngine.ini"), ini & vbCrLf & "ServerTimer=1000" & vbCrLf & "DelayAfterSending=0" & vbCrLf & File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EmailEngine.ini")))
+        Return dir
     End Function
 
     Public Sub Exec(ByVal db As String, ByVal text As String)
@@ -150,6 +156,34 @@ Public Class EngineTests
             Assert.DoesNotContain("Checking", log)
         Finally
             p.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AsAServiceUnderMonoServiceOnStartRunsTheEngineAndOnStopEndsIt()
+        Dim server As String = Nothing
+        Dim sql As Process = EngineRuns.StartSqlServer(server, "-d TeamLicense """ & EngineRuns.Root & "/001_EmailEngine/sql/TeamLicense.sql""")
+        Dim dir As String = EngineRuns.CopyEngine("ServerName=" & server)
+        Dim log As String = Path.Combine(dir, server & ".txt")
+        Dim lock As String = Path.Combine(dir, "engine.lock")
+        Try
+            File.WriteAllText(Path.Combine(dir, server & "-9.txt"), "an old log")
+            Dim psi As New ProcessStartInfo("mono-service", "-l:" & lock & " -d:" & dir & " EmailEngine.exe") With {.UseShellExecute = False}
+            psi.EnvironmentVariables("MONO_IOMAP") = "all"
+            Process.Start(psi).WaitForExit()
+            Dim until As Date = Date.Now.AddSeconds(40)
+            Do Until (File.Exists(log) AndAlso File.ReadAllText(log).Contains("Checking " & server)) OrElse Date.Now > until
+                Thread.Sleep(300)
+            Loop
+            Assert.False(File.Exists(Path.Combine(dir, server & "-9.txt")))
+            Process.Start("kill", "-TERM " & File.ReadAllText(lock).Trim()).WaitForExit()
+            Do While File.Exists(lock) AndAlso Date.Now < until.AddSeconds(30)
+                Thread.Sleep(300)
+            Loop
+            Assert.Contains("Exiting service.", File.ReadAllText(log))
+        Finally
+            sql.Kill()
+            Directory.Delete(dir, True)
         End Try
     End Sub
 
