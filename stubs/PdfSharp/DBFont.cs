@@ -4,6 +4,7 @@
 // font programs (each kept once in the table, by name) and get them back when read out. The
 // PDF work is done by the PDFsharp package. Only TrueType programs (/FontFile2) are stored.
 using System.Collections.Generic;
+using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Text;
 
@@ -73,7 +74,7 @@ namespace PdfSharp.Pdf {
                         DBFont stored;
                         if (!document.Fonts.TryGetValue(name, out stored)) {
                             document.Fonts.Add(name, new DBFont(name, data, true));
-                        } else if (!Equal(stored.FontData, data)) {
+                        } else if (!stored.FontData.SequenceEqual(data)) {
                             continue;
                         }
                         descriptor.Elements.Remove("/FontFile2");
@@ -147,12 +148,6 @@ namespace PdfSharp.Pdf {
 
         private static bool HasProgram(PdfDictionary descriptor) {
             return descriptor.Elements.ContainsKey("/FontFile") || descriptor.Elements.ContainsKey("/FontFile2") || descriptor.Elements.ContainsKey("/FontFile3");
-        }
-
-        private static bool Equal(byte[] a, byte[] b) {
-            if (a.Length != b.Length) return false;
-            for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
-            return true;
         }
     }
 }
