@@ -145,52 +145,55 @@ Public Class Email
         Dim header As EmailHeader = getEmailHeader(parentID)
 
         If header IsNot Nothing Then
-            If header.attachments IsNot Nothing Then
-                Exit Sub
-            End If
+            ' Threads of one group wait here while the first loads, so none reads a half-filled table.
+            SyncLock header
+                If header.attachments IsNot Nothing Then
+                    Exit Sub
+                End If
 
-            Dim pdfUtility As MelroVex.PdfUtil.Util = New MelroVex.PdfUtil.Util(srv.Server, database, "", "")
+                Dim pdfUtility As MelroVex.PdfUtil.Util = New MelroVex.PdfUtil.Util(srv.Server, database, "", "")
 
-            ' Up to 10 attempts, 299 ms apart. A failed attempt leaves attachments as Nothing so
-            ' the next try starts over.
-            For i As Integer = 1 To 10
-                Try
-                    header.attachments = New DataTable
+                ' Up to 10 attempts, 299 ms apart. A failed attempt leaves attachments as Nothing so
+                ' the next try starts over.
+                For i As Integer = 1 To 10
+                    Try
+                        header.attachments = New DataTable
 
-                    ' When the invoice PDF table exists, the query runs inside EXEC with its
-                    ' quotes doubled. It adds one placeholder row for the invoice PDF with NewPDF
-                    ' set and no bytes. invoiceNumber must convert with CInt, or every attempt
-                    ' throws.
-                    srv.ExecuteFill(header.attachments, "IF EXISTS(SELECT 1 FROM [{0}].dbo.sysobjects WHERE name = 'tblAR_Invoices_PDFs' AND type = 'U')" & vbNewLine & _
-                                    "EXEC('SELECT CAST(0 AS bit) AS NewPDF,FileName + CASE WHEN isnull(FileExtension,'''') <> '''' THEN ''.'' + FileExtension ELSE '''' END AS FullName,FileName,FileExtension,Attachment,OriginalFileSize FROM [{0}].dbo.tblAR_Invoices_Attachments WHERE IsInvoice = 0 AND InvoiceNumber = {1}" & vbNewLine & _
-                                    "UNION ALL" & vbNewLine & _
-                                    "SELECT CAST(1 AS bit) AS NewPDF,CAST(inv.InvoiceNumber AS varchar(10)) + ''.pdf'' AS FullName,CAST(inv.InvoiceNumber AS varchar(10)) AS FileName,''pdf'' AS FileExtension,NULL AS Attachment,-(pdf.FileSize / pdf.PageCount) AS OriginalFileSize FROM [{0}].dbo.tblAR_INVOICES AS inv INNER JOIN [{0}].dbo.tblAR_INVOICES_PDFs AS pdf ON inv.PDFID = pdf.ID WHERE inv.InvoiceNumber = {1}')" & vbNewLine & _
-                                    "ELSE" & vbNewLine & _
-                                    "SELECT CAST(0 AS bit) AS NewPDF,FileName + CASE WHEN isnull(FileExtension,'') <> '' THEN '.' + FileExtension ELSE '' END AS FullName,FileName,FileExtension,Attachment,OriginalFileSize FROM [{0}].dbo.tblAR_Invoices_Attachments WHERE InvoiceNumber = {1}", _
-                                    database, CInt(invoiceNumber))
-                    Dim pdfBytes As Byte()
+                        ' When the invoice PDF table exists, the query runs inside EXEC with its
+                        ' quotes doubled. It adds one placeholder row for the invoice PDF with NewPDF
+                        ' set and no bytes. invoiceNumber must convert with CInt, or every attempt
+                        ' throws.
+                        srv.ExecuteFill(header.attachments, "IF EXISTS(SELECT 1 FROM [{0}].dbo.sysobjects WHERE name = 'tblAR_Invoices_PDFs' AND type = 'U')" & vbNewLine & _
+                                        "EXEC('SELECT CAST(0 AS bit) AS NewPDF,FileName + CASE WHEN isnull(FileExtension,'''') <> '''' THEN ''.'' + FileExtension ELSE '''' END AS FullName,FileName,FileExtension,Attachment,OriginalFileSize FROM [{0}].dbo.tblAR_Invoices_Attachments WHERE IsInvoice = 0 AND InvoiceNumber = {1}" & vbNewLine & _
+                                        "UNION ALL" & vbNewLine & _
+                                        "SELECT CAST(1 AS bit) AS NewPDF,CAST(inv.InvoiceNumber AS varchar(10)) + ''.pdf'' AS FullName,CAST(inv.InvoiceNumber AS varchar(10)) AS FileName,''pdf'' AS FileExtension,NULL AS Attachment,-(pdf.FileSize / pdf.PageCount) AS OriginalFileSize FROM [{0}].dbo.tblAR_INVOICES AS inv INNER JOIN [{0}].dbo.tblAR_INVOICES_PDFs AS pdf ON inv.PDFID = pdf.ID WHERE inv.InvoiceNumber = {1}')" & vbNewLine & _
+                                        "ELSE" & vbNewLine & _
+                                        "SELECT CAST(0 AS bit) AS NewPDF,FileName + CASE WHEN isnull(FileExtension,'') <> '' THEN '.' + FileExtension ELSE '' END AS FullName,FileName,FileExtension,Attachment,OriginalFileSize FROM [{0}].dbo.tblAR_Invoices_Attachments WHERE InvoiceNumber = {1}", _
+                                        database, CInt(invoiceNumber))
+                        Dim pdfBytes As Byte()
 
-                    For Each row As DataRow In header.attachments.Rows
-                        ' The sign of OriginalFileSize marks how bytes are stored: positive means
-                        ' gzip-compressed, zero or negative means raw. Generated PDFs get minus
-                        ' their length, e.g. a 52,000-byte PDF is stored as -52000, so they are
-                        ' sent unchanged.
-                        If CBool(row("NewPDF")) Then
-                            pdfBytes = pdfUtility.GetInvoicePDFs(New Integer() {invoiceNumber}, True)
-                            row("Attachment") = pdfBytes
-                            row("OriginalFileSize") = -pdfBytes.Length
-                        End If
-                    Next
+                        For Each row As DataRow In header.attachments.Rows
+                            ' The sign of OriginalFileSize marks how bytes are stored: positive means
+                            ' gzip-compressed, zero or negative means raw. Generated PDFs get minus
+                            ' their length, e.g. a 52,000-byte PDF is stored as -52000, so they are
+                            ' sent unchanged.
+                            If CBool(row("NewPDF")) Then
+                                pdfBytes = pdfUtility.GetInvoicePDFs(New Integer() {invoiceNumber}, True)
+                                row("Attachment") = pdfBytes
+                                row("OriginalFileSize") = -pdfBytes.Length
+                            End If
+                        Next
 
-                    Exit For
-                Catch ex As Exception
-                    header.attachments = Nothing
+                        Exit For
+                    Catch ex As Exception
+                        header.attachments = Nothing
 
-                    Log.LogError(ex)
+                        Log.LogError(ex)
 
-                    Threading.Thread.Sleep(299)
-                End Try
-            Next
+                        Threading.Thread.Sleep(299)
+                    End Try
+                Next
+            End SyncLock
         End If
     End Sub
     ''' <summary>
@@ -202,7 +205,9 @@ Public Class Email
 
         Try
             mail.IsBodyHtml = True
-            mail.Body = QuotedPrintable.ConvertToHTML(body)
+            SyncLock QuotedPrintable.RtfLock
+                mail.Body = QuotedPrintable.ConvertToHTML(body)
+            End SyncLock
             mail.Subject = subject
             mail.Headers.Add("X-Sender", "WT5.1")
 
@@ -319,8 +324,10 @@ Public Class Email
             ' The first scan only decides the log line. The flag is then reused to record accepted
             ' recipients.
             hasValidEmail = False
-            sRowsHTML = QuotedPrintable.ConvertToHTML(Me.body)
-            sRowsPlain = QuotedPrintable.ConvertToText(Me.body)
+            SyncLock QuotedPrintable.RtfLock
+                sRowsHTML = QuotedPrintable.ConvertToHTML(Me.body)
+                sRowsPlain = QuotedPrintable.ConvertToText(Me.body)
+            End SyncLock
 
             socket = SMTPRecord.connect(domain)
 

@@ -8,6 +8,11 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class QuotedPrintable
     ''' <summary>
+    ''' Held by the sender threads around ConvertToText and ConvertToHTML: under Mono, RichTextBoxes
+    ''' used on two threads at once corrupt libgdiplus's heap and crash the engine.
+    ''' </summary>
+    Public Shared ReadOnly RtfLock As New Object
+    ''' <summary>
     ''' Encodes Chars(start) through Chars(start + len - 1) as one logical line. A len of 0 writes
     ''' only the closing CRLF.
     ''' </summary>
