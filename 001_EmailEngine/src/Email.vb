@@ -108,8 +108,8 @@ Public Class Email
 
         Dim success As Boolean = True
 
-        'Truncate error message to 1000 chars, then escape it. tblSYS_Emails.ErrorMessage is varchar(1000)
-        errorMsg = errorMsg.Substring(0, Math.Min(errorMsg.Length, 1000)).Replace("'", "''")
+        'Truncate error message to 1000 chars; ExecuteNonQuery escapes it. tblSYS_Emails.ErrorMessage is varchar(1000)
+        errorMsg = errorMsg.Substring(0, Math.Min(errorMsg.Length, 1000))
 
         Try
             Select Case nStatus

@@ -71,9 +71,9 @@ Public Class EmailHeader
                 End If
             Next
 
-            'Truncate error message to 1000 chars, then escape it. tblSYS_Emails.ErrorMessage is varchar(1000)
+            'Truncate error message to 1000 chars; ExecuteNonQuery escapes it. tblSYS_Emails.ErrorMessage is varchar(1000)
             Dim escErrorMsg As String = errorMsg.ToString
-            escErrorMsg = escErrorMsg.Substring(0, Math.Min(escErrorMsg.Length, 1000)).Replace("'", "''")
+            escErrorMsg = escErrorMsg.Substring(0, Math.Min(escErrorMsg.Length, 1000))
 
             ' Only the first email's row is written. For example, three emails with IDs 7, 8 and 9
             ' update row 7 alone.

@@ -27,6 +27,8 @@ Public Class EngineRuns
                              "-d CompanyB """ & Root & "/001_EmailEngine/sql/Company.sql"" """ & Root & "/003_MelroVex/sql/PdfSchema.sql""",
                              """" & Root & "/001_EmailEngine/tests/RunData.sql""")
         Exec("TeamLicense", "CREATE PROCEDURE dbo.SYS_GetAvailableEmails" & vbCrLf & "--Created From OLDHOST.OFFICE\olduser" & vbCrLf & "AS" & vbCrLf & "SELECT 1")
+        ' E-mail 6: 70 unusable addresses with an apostrophe, their error text past the 1000-character cut.
+        Exec("CompanyA", "INSERT INTO dbo.tblSYS_Emails (FromEmail, ToEmail, Subject, DateAdded) VALUES ('billing@companya.test', '" & String.Join(";", Enumerable.Repeat("o''neil", 70)) & "', 'Apostrophes', GETDATE())")
         DirectLog = RunEngine(Server, "SMTPPort=" & Smtp.Port & vbCrLf & "DomainFrom=engine.test",
                               Function() Table("CompanyA", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 1 AndAlso
                                          Table("CompanyB", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 0)
@@ -141,7 +143,7 @@ Public Class EngineTests
         Assert.Contains("Server: " & runs.Server, runs.DirectLog)
         Assert.Contains("Warning: Specified server may already have an instance of E-mail Engine running", runs.DirectLog)
         Assert.Contains("--Created From OLDHOST.OFFICE\olduser", runs.DirectLog)
-        Assert.Contains("Checking " & runs.Server & ". Found 6 E-mail(s).", runs.DirectLog)
+        Assert.Contains("Checking " & runs.Server & ". Found 7 E-mail(s).", runs.DirectLog)
         Assert.Contains("Exiting service.", runs.DirectLog)
         Assert.Equal(0, runs.Table("TeamLicense", "SELECT Name FROM sysobjects WHERE Type = 'P' AND Name = 'SYS_GetAvailableEmails'").Rows.Count)
     End Sub
@@ -224,6 +226,11 @@ Public Class EngineTests
         Assert.Contains("Bad entry in the E-mail table.", runs.DirectLog)
         Assert.Equal(4, runs.Status("CompanyA", 5))
         Assert.Equal("Invalid E-mail address (not-an-address)." & Environment.NewLine, runs.Table("CompanyA", "SELECT ErrorMessage FROM dbo.tblSYS_Emails WHERE ID = 5").Rows(0)(0))
+        ' The error text is escaped once, and cut to the 1000 characters the column holds.
+        Assert.Equal(4, runs.Status("CompanyA", 6))
+        Dim message As String = runs.Table("CompanyA", "SELECT ErrorMessage FROM dbo.tblSYS_Emails WHERE ID = 6").Rows(0)(0)
+        Assert.Equal(1000, message.Length)
+        Assert.StartsWith("Invalid E-mail address (o'neil)." & Environment.NewLine & "Invalid", message)
     End Sub
 
     <Fact>
