@@ -119,6 +119,9 @@ Public Class QuotedPrintable
         System.Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
         Using rtfHolder As New System.Windows.Forms.RichTextBox
             Try
+                ' For Mono: selecting characters that scroll the control sideways waits for ever on the X
+                ' connection that Application.Run reads on the main thread; a control this wide never scrolls.
+                rtfHolder.Width = Integer.MaxValue
                 rtfHolder.DetectUrls = False
                 rtfHolder.CausesValidation = False
                 rtfHolder.WordWrap = False

@@ -29,6 +29,10 @@ Public Class EngineRuns
         Exec("TeamLicense", "CREATE PROCEDURE dbo.SYS_GetAvailableEmails" & vbCrLf & "--Created From OLDHOST.OFFICE\olduser" & vbCrLf & "AS" & vbCrLf & "SELECT 1")
         ' E-mail 6: 70 unusable addresses with an apostrophe, their error text past the 1000-character cut.
         Exec("CompanyA", "INSERT INTO dbo.tblSYS_Emails (FromEmail, ToEmail, Subject, DateAdded) VALUES ('billing@companya.test', '" & String.Join(";", Enumerable.Repeat("o''neil", 70)) & "', 'Apostrophes', GETDATE())")
+        ' E-mail 7: paragraphs indented, centred and bulleted, with lines longer than the hidden RichTextBox is wide.
+        Dim longLine As String = String.Join(" ", Enumerable.Repeat("a line longer than the control is wide", 8))
+        Exec("CompanyA", "INSERT INTO dbo.tblSYS_Emails (FromEmail, ToEmail, Subject, Body, DateAdded) VALUES ('billing@companya.test', 'gil@localhost', 'Formatted', '{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\fs20 Intro\par\pard\li720 Indented " & longLine &
+             "\par\pard\qc Centred " & longLine & "\par\pard{\*\pn\pnlvlblt\pnf0\pnindent0{\pntxtb *}}\fi-360\li720 Bullet " & longLine & "\par\pard End\par}', GETDATE())")
         DirectLog = RunEngine(Server, "SMTPPort=" & Smtp.Port & vbCrLf & "DomainFrom=engine.test",
                               Function() Table("CompanyA", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 1 AndAlso
                                          Table("CompanyB", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 0)
@@ -143,7 +147,7 @@ Public Class EngineTests
         Assert.Contains("Server: " & runs.Server, runs.DirectLog)
         Assert.Contains("Warning: Specified server may already have an instance of E-mail Engine running", runs.DirectLog)
         Assert.Contains("--Created From OLDHOST.OFFICE\olduser", runs.DirectLog)
-        Assert.Contains("Checking " & runs.Server & ". Found 7 E-mail(s).", runs.DirectLog)
+        Assert.Contains("Checking " & runs.Server & ". Found 8 E-mail(s).", runs.DirectLog)
         Assert.Contains("Exiting service.", runs.DirectLog)
         Assert.Equal(0, runs.Table("TeamLicense", "SELECT Name FROM sysobjects WHERE Type = 'P' AND Name = 'SYS_GetAvailableEmails'").Rows.Count)
     End Sub
@@ -198,6 +202,8 @@ Public Class EngineTests
         Assert.Contains("E-mail (refused@localhost) could not be sent. (Error 550)", runs.DirectLog)
         Assert.Equal("eve@localhost,fay@localhost", String.Join(",", runs.SessionsTo("Statement").Single().Recipients))
         Assert.Equal(3, runs.Status("CompanyB", 1))
+        Assert.Equal(3, runs.Status("CompanyA", 7))
+        Assert.Contains("Centred a line longer", runs.SessionsTo("Formatted").Single().Data)
         ' A 451 keeps the e-mail queued for its retries: InProgress and unsent.
         Assert.Equal(-1, runs.Status("CompanyA", 4))
         Assert.Equal(1, CInt(runs.Table("CompanyA", "SELECT SendStatus FROM dbo.tblSYS_Emails WHERE ID = 4").Rows(0)(0)))
