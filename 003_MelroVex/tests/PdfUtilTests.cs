@@ -143,6 +143,27 @@ namespace MelroVex.Tests
 		}
 
 		[Fact]
+		public void CreateInvoiceAndPayCheckPDFs_AFullFileTakesTheRestOfItsLastDocumentFromTheNextFile()
+		{
+			using (PdfDatabase db = new PdfDatabase())
+			{
+				// path.1 fills the combined PDF to the limit (121 pages) ending with pages 1-2 of 500;
+				// path.2 holds its page 3 and then 501.
+				byte[] source = Source(Enumerable.Range(1, 119).Concat(new[] { 500, 500, 500, 501 }).ToArray());
+				Pdfs(db).CreateInvoicePDFs(Files(source, 121, 2), 2, "tester");
+				Pdfs(db).CreatePayCheckPDFs(Files(source, 121, 2), 6002, 2, "tester");
+				foreach (string table in new[] { "tblAR_Invoices_PDFs", "tblPAY_Checks_PDFs" })
+					Assert.Equal(new object[] { 122, 1 }, db.Table("SELECT PageCount FROM dbo." + table + " ORDER BY ID").Rows.Cast<DataRow>().Select(r => r[0]));
+				Assert.Equal(1, Count(db, "SELECT ID FROM dbo.tblAR_Invoices_PDFs_Invoices WHERE InvoiceNumber = 500"));
+				Assert.Equal(1, Count(db, "SELECT ID FROM dbo.tblPAY_Checks_PDFs_Checks WHERE CheckLogID = 500"));
+				Assert.Equal("Doc 500 page 1|Doc 500 page 2|Doc 500 page 3", Text(Pdfs(db).GetInvoicePDFs(new[] { 500 })));
+				Assert.Equal("Doc 500 page 1|Doc 500 page 2|Doc 500 page 3", Text(Pdfs(db).GetPayCheckPDF(500)));
+				Assert.Equal("Doc 501 page 1", Text(Pdfs(db).GetInvoicePDFs(new[] { 501 })));
+				Assert.Equal("Doc 501 page 1", Text(Pdfs(db).GetPayCheckPDF(501)));
+			}
+		}
+
+		[Fact]
 		public void CreateInvoicePDFs_StopsAtAPageWithoutMarker()
 		{
 			using (PdfDatabase db = new PdfDatabase())

@@ -109,10 +109,10 @@ namespace MelroVex.PdfUtil {
                                     if (pdfByteStream != null && newPageCount != (int)pdfData.Rows[0]["PageCount"]) {
                                         throw new Exception("Paycheck PDF file (" + (int)pdfData.Rows[0]["ID"] + ") is corrupt.");
                                     }
-                                    // The newest file is already full. Dropping the stream makes
-                                    // the next pass start a fresh document. j is unchanged, so no
-                                    // page is lost.
-                                    if (newPageCount >= MAXFILESIZE) {
+                                    // The newest file is full, and this page does not go on with
+                                    // its last check. Dropping the stream makes the next pass start
+                                    // a fresh document. j is unchanged, so no page is lost.
+                                    if (newPageCount >= MAXFILESIZE && lastItem != GetItemFromPage(pdf.Pages[j], "CheckLogID")) {
                                         pdfByteStream = null;
                                         continue;
                                     }
@@ -510,7 +510,7 @@ namespace MelroVex.PdfUtil {
                                     if (pdfByteStream != null && newPageCount != (int)pdfData.Rows[0]["PageCount"]) {
                                         throw new Exception("Invoice PDF file (" + (int)pdfData.Rows[0]["ID"] + ") is corrupt.");
                                     }
-                                    if (newPageCount >= MAXFILESIZE) {
+                                    if (newPageCount >= MAXFILESIZE && lastItem != GetItemFromPage(pdf.Pages[j], "InvoiceNumber")) {
                                         pdfByteStream = null;
                                         continue;
                                     }
