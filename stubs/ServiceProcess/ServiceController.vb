@@ -5,6 +5,7 @@
 '   command              - the shell line that starts it under mono-service; its -l:LOCKFILE
 '                          option names the lock file where mono-service keeps the pid
 '   CanPauseAndContinue  - present only if the service accepts pause and continue
+'   displayname          - its display name, by which it is found too (see ManagedInstallerClass.vb)
 ' Status: Running while the pid in the lock file lives, Paused after Pause (the "paused" file),
 ' otherwise Stopped. Stop/Pause/Continue send TERM/USR1/USR2 to that pid; Start runs the command.
 Namespace System.ServiceProcess
@@ -31,6 +32,10 @@ Namespace System.ServiceProcess
             Dim root As String = Environment.GetEnvironmentVariable("EMAILENGINE_SERVICES")
             If String.IsNullOrEmpty(root) Then root = "/tmp/emailengine-services"
             mFolder = Path.Combine(root, name)
+            ' Like Windows', it finds a service by its display name too (the file displayname).
+            If Not Directory.Exists(mFolder) AndAlso Directory.Exists(root) Then
+                mFolder = If(Directory.GetDirectories(root).FirstOrDefault(Function(d) File.Exists(Path.Combine(d, "displayname")) AndAlso File.ReadAllText(Path.Combine(d, "displayname")) = name), mFolder)
+            End If
         End Sub
 
         ' Like the real one, Status is read once and kept until Refresh.
