@@ -35,7 +35,9 @@ Public Class DatabaseManager
 		_SQLPW = Password
 		_SQLDB = Database
 
-		If Environment.UserDomainName.Equals("quaravik", StringComparison.OrdinalIgnoreCase) Then
+		' Credentials given by the caller are used as they are; without them the built-in login applies.
+		If Not String.IsNullOrEmpty(UserName) Then
+		ElseIf Environment.UserDomainName.Equals("quaravik", StringComparison.OrdinalIgnoreCase) Then
 			_SQLUser = ""
 			_SQLPW = ""
 		Else
@@ -132,7 +134,7 @@ Public Class DatabaseManager
 #Region " Methods "
 	Public Sub ChangeDatabase(ByVal db As String)
 		_SQLDB = db
-		SetupSelectCommand("", False, True)
+		SetupSelectCommand("", True, True)
 	End Sub
 
 
@@ -140,8 +142,12 @@ Public Class DatabaseManager
 		Dim bcp As SqlBulkCopy
 		If Not SetupSelectCommand("", True, False) Then Exit Sub
 		bcp = New SqlBulkCopy(_SQLData.SelectCommand.Connection, SqlBulkCopyOptions.Default, _Transaction)
-		bcp.DestinationTableName = table
-		bcp.WriteToServer(dt)
+		Try
+			bcp.DestinationTableName = table
+			bcp.WriteToServer(dt)
+		Finally
+			bcp.Close()
+		End Try
 	End Sub
 
 	Public Sub ExecuteNonQuery(Optional ByVal cmd As String = "")
@@ -324,7 +330,7 @@ Public Class DatabaseManager
 		_Transaction = Nothing
 	End Sub
 	Public Sub ResetConnection()
-		SetupSelectCommand("", False, True)
+		SetupSelectCommand("", True, True)
 	End Sub
 	Private Sub AddDelimeters(ByRef value As String)
 		value = value.Replace("'", "''")
@@ -349,7 +355,7 @@ Public Class DatabaseManager
 					async = New ConnectDelegate(AddressOf ConnectToServer)
 					ar = async.BeginInvoke(Nothing, Nothing)
 					If Not ar.AsyncWaitHandle.WaitOne(10000, False) Then
-						Return False
+						Throw New TimeoutException(String.Format("Could not connect to SQL Server ({0}) within 10 seconds.", _SQLServer))
 					End If
 					async.EndInvoke(ar)
 					_SQLData.SelectCommand.Connection.Close()
@@ -404,6 +410,7 @@ Public Class DatabaseManager
 						Return False
 					End If
 					async.EndInvoke(ar)
+					If _SQLData.SelectCommand.Connection.State <> ConnectionState.Open Then Return False
 					If Not String.IsNullOrEmpty(_SQLDB) Then _SQLData.SelectCommand.Connection.ChangeDatabase(_SQLDB)
 				End If
 				If Not String.IsNullOrEmpty(_SQLDB) AndAlso Not _SQLData.SelectCommand.Connection.Database.Equals(_SQLDB, StringComparison.InvariantCultureIgnoreCase) Then

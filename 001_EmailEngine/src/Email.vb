@@ -189,6 +189,9 @@ Public Class Email
                         header.attachments = Nothing
 
                         Log.LogError(ex)
+                        ' The last failure is thrown, so the e-mail is marked Failed, not sent
+                        ' without its attachments.
+                        If i = 10 Then Throw
 
                         Threading.Thread.Sleep(299)
                     End Try
@@ -273,6 +276,7 @@ Public Class Email
                 status = SendStatus.Failed
             End Try
         Catch ex As Exception
+            status = SendStatus.Failed
             Log.LogError(ex, True)
         Finally
             ' Disposing the message also disposes its attachments and their streams.
@@ -313,7 +317,7 @@ Public Class Email
         End If
         Try
             If Not hasValidEmail Then
-                Log.LogError(String.Format("Could not send E-mail to domain ({0}). All recipients in this domain are unsendable.", domain), True)
+                Throw Log.EmailError(String.Format("Could not send E-mail to domain ({0}). All recipients in this domain are unsendable.", domain))
             End If
 
             Dim sRowsHTML As String
@@ -446,7 +450,7 @@ Public Class Email
                     If hasValidEmail Then
                         Return Me.Retry(SHORT_DELAY)
                     Else
-                        Log.LogError(String.Format("Could not send E-mail to domain ({0}). All recipients in this domain are unsendable.", domain), True)
+                        Throw Log.EmailError(String.Format("Could not send E-mail to domain ({0}). All recipients in this domain are unsendable.", domain))
                     End If
                 End If
 
@@ -607,8 +611,9 @@ Public Class Email
         Catch ex As Exception
             Log.LogError(ex)
             ' After an exception, execution falls through to the status below and send returns
-            ' True.
+            ' True. Recipients accepted before it got no message, so they are not counted.
             errorMsg = errorMsg & ex.ToString & vbNewLine
+            sentCount = 0
         Finally
             If sending Then
                 socket.close()

@@ -652,10 +652,10 @@ Public Class EmailEngine
 
             'Check for bad entries in the email table.
             If Not IsBlank(mail.toEmail) Then
-                'Find the appropriate attachments.
-                mail.getAttachments(srv)
-
                 Try
+                    'Find the appropriate attachments.
+                    mail.getAttachments(srv)
+
                     'Send out the email.
                     If IsBlank(CustomMailServer) OrElse IsBlank(CustomMailUserName) Then
                         ' A failed send with waitUntil set is requeued without a status update.

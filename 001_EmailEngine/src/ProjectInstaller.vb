@@ -88,7 +88,7 @@ Imports System.Data.SqlClient
         End If
 
         Try
-            Using SqlData As New SqlDataAdapter("SELECT Count(*) FROM [master].dbo.sysdatabases WHERE Name = 'TeamLicense'", String.Format("Data Source={0};Persist Security Info=True;User ID=MelraTixAppUser;Password=YOUR_PASSWORD", SQLServerName))
+            Using SqlData As New SqlDataAdapter("SELECT Count(*) FROM [master].dbo.sysdatabases WHERE Name = 'TeamLicense'", String.Format("Data Source={0};Persist Security Info=True;User ID=MelraTixAppUser;Password=YOUR_PASSWORD", SQLServerName)), Connection As SqlConnection = SqlData.SelectCommand.Connection
                 SqlData.SelectCommand.CommandTimeout = 0
                 If SqlData.SelectCommand.Connection.State = ConnectionState.Closed Then
                     SqlData.SelectCommand.Connection.Open()

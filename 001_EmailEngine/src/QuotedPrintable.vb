@@ -173,7 +173,7 @@ Public Class QuotedPrintable
                 ' &HFF0000FF gives "FF", which is written as "0000FF".
                 retStr.AppendLine("<html><style>").AppendLine("<!--").AppendLine("p, li, div, ul {margin:0in;margin-bottom:.0001pt;}").AppendLine("-->").AppendLine("</style>").Append("<span style=""font-family: ").Append(selName).Append("; font-size: ").Append(selSize).Append("pt; color: #").Append(Hex(selColor.ToArgb() And &HFFFFFF).PadLeft(6, "0"c)).Append(";")
                 ' realistically you would need to check if any color has background color, so what I did is text backcolor is set or not set.
-                If ((selBackColor.ToArgb() And &H0) <> 0) Then
+                If Not selBackColor.IsSystemColor Then
                     retStr.Append(" background-color: #").Append(Hex(selBackColor.ToArgb() And &HFFFFFF).PadLeft(6, "0"c))
                 End If
                 retStr.Append(""">")
@@ -198,7 +198,7 @@ Public Class QuotedPrintable
 
                         retStr.Append("</span><span style=""font-family: ").Append(selName).Append("; font-size: ").Append(selSize).Append("pt; color: #").Append(Hex(selColor.ToArgb() And &HFFFFFF).PadLeft(6, "0"c)).Append(";")
                         ' realistically you would need to check if any color has background color, so what I did is text backcolor is set or not set.
-                        If ((selBackColor.ToArgb() And &H0) <> 0) Then
+                        If Not selBackColor.IsSystemColor Then
                             retStr.Append(" background-color: #").Append(Hex(selBackColor.ToArgb() And &HFFFFFF).PadLeft(6, "0"c))
                         End If
                         retStr.Append(""">")
@@ -208,11 +208,10 @@ Public Class QuotedPrintable
                     If rtfHolder.SelectionAlignment <> selAlign Then
                         prevAlign = True ' we must close this at end of line.
                         selAlign = rtfHolder.SelectionAlignment
-                        ' Left is the default, so only other alignments open a tag. The tag name
-                        ' is the enum name, e.g. "<Center>", and it is closed at the next line
-                        ' feed.
+                        ' Left is the default, so only other alignments open a block, e.g.
+                        ' <div align="center">, and it is closed at the next line feed.
                         If selAlign <> HorizontalAlignment.Left Then
-                            retStr.Append("<").Append(selAlign.ToString).Append(">")
+                            retStr.Append("<div align=""").Append(selAlign.ToString.ToLower).Append(""">")
                         End If
                     End If
                     If rtfHolder.SelectionBullet <> prevBullet Then
@@ -266,6 +265,14 @@ Public Class QuotedPrintable
                             textChar = "&gt;"
                             startOfLine = False
                             prevSpace = False
+                        Case "&"
+                            textChar = "&amp;"
+                            startOfLine = False
+                            prevSpace = False
+                        Case """"
+                            textChar = "&quot;"
+                            startOfLine = False
+                            prevSpace = False
                         ' The control separates lines with LF only, so this is the one line break
                         ' handled. It ends a list item, a plain line with "<br>", or an aligned
                         ' block.
@@ -280,7 +287,7 @@ Public Class QuotedPrintable
                                 If startOfLine Then
                                     retStr.Append("&nbsp;")
                                 End If
-                                retStr.Append("</").Append(selAlign.ToString).Append(">")
+                                retStr.Append("</div>")
                                 selAlign = HorizontalAlignment.Left
                             End If
                             prevAlign = False
@@ -299,7 +306,7 @@ Public Class QuotedPrintable
                             prevSpace = True
                         Case Else
                             If AscW(textChar) > 255 Then
-                                textChar = Chr(Asc(textChar))
+                                textChar = "&#" & AscW(textChar) & ";"
                             End If
                             startOfLine = False
                             prevSpace = False

@@ -33,6 +33,14 @@ Public Class EngineRuns
         Dim longLine As String = String.Join(" ", Enumerable.Repeat("a line longer than the control is wide", 8))
         Exec("CompanyA", "INSERT INTO dbo.tblSYS_Emails (FromEmail, ToEmail, Subject, Body, DateAdded) VALUES ('billing@companya.test', 'gil@localhost', 'Formatted', '{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\fs20 Intro\par\pard\li720 Indented " & longLine &
              "\par\pard\qc Centred " & longLine & "\par\pard{\*\pn\pnlvlblt\pnf0\pnindent0{\pntxtb *}}\fi-360\li720 Bullet " & longLine & "\par\pard End\par}', GETDATE())")
+        ' E-mail 8: invoice 5002 lists a file with no stored bytes, so its message breaks off after RCPT TO.
+        ' E-mail 9: invoice 5003's stored PDF is no PDF, so its attachments never load.
+        Exec("CompanyA", "INSERT INTO dbo.tblSYS_Emails (FromEmail, ToEmail, Subject, DateAdded) VALUES ('billing@companya.test', 'hal@localhost', 'Broken off', GETDATE()), ('billing@companya.test', 'ida@localhost', 'Unloaded', GETDATE())" & vbCrLf &
+             "INSERT INTO dbo.tblAR_Customers_Communication_History (EmailID, InvoiceNumber, DeliveryMethodID) VALUES (8, 5002, 2), (9, 5003, 2)" & vbCrLf &
+             "INSERT INTO dbo.tblAR_Invoices_Attachments (InvoiceNumber, FileName, FileExtension, OriginalFileSize, IsInvoice) VALUES (5002, 'empty', 'txt', 0, 0)" & vbCrLf &
+             "INSERT INTO dbo.tblAR_Invoices_PDFs (PDF, PageCount, FileSize, UserAdded) VALUES (0x00, 1, 1, 'Test')" & vbCrLf &
+             "INSERT INTO dbo.tblAR_Invoices_PDFs_Invoices (InvoiceNumber, PDFID, PageNumber, PageCount) VALUES (5003, 2, 0, 1)" & vbCrLf &
+             "INSERT INTO dbo.tblAR_INVOICES (InvoiceNumber, PDFID) VALUES (5003, 2)")
         DirectLog = RunEngine(Server, "SMTPPort=" & Smtp.Port & vbCrLf & "DomainFrom=engine.test",
                               Function() Table("CompanyA", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 1 AndAlso
                                          Table("CompanyB", "SELECT ID FROM dbo.tblSYS_Emails WHERE DateSent IS NULL").Rows.Count = 0)
@@ -147,7 +155,7 @@ Public Class EngineTests
         Assert.Contains("Server: " & runs.Server, runs.DirectLog)
         Assert.Contains("Warning: Specified server may already have an instance of E-mail Engine running", runs.DirectLog)
         Assert.Contains("--Created From OLDHOST.OFFICE\olduser", runs.DirectLog)
-        Assert.Contains("Checking " & runs.Server & ". Found 8 E-mail(s).", runs.DirectLog)
+        Assert.Contains("Checking " & runs.Server & ". Found 10 E-mail(s).", runs.DirectLog)
         Assert.Contains("Exiting service.", runs.DirectLog)
         Assert.Equal(0, runs.Table("TeamLicense", "SELECT Name FROM sysobjects WHERE Type = 'P' AND Name = 'SYS_GetAvailableEmails'").Rows.Count)
     End Sub
@@ -160,6 +168,12 @@ Public Class EngineTests
             Dim log As String = EngineRuns.RunEngine(server, "", Function() False)
             Assert.Contains("Error: Specified server does not contain a TeamLicense database.", log)
             Assert.DoesNotContain("Checking", log)
+            ' A server that never answers ends with that error, not with a missing TeamLicense.
+            Dim silent As New TcpListener(IPAddress.Loopback, 0)
+            silent.Start()
+            log = EngineRuns.RunEngine("127.0.0.1," & CType(silent.LocalEndpoint, IPEndPoint).Port, "", Function() False)
+            silent.Stop()
+            Assert.Contains("Could not connect to SQL Server (127.0.0.1,", log)
         Finally
             p.Kill()
         End Try
@@ -203,6 +217,8 @@ Public Class EngineTests
         Assert.Equal("eve@localhost,fay@localhost", String.Join(",", runs.SessionsTo("Statement").Single().Recipients))
         Assert.Equal(3, runs.Status("CompanyB", 1))
         Assert.Equal(3, runs.Status("CompanyA", 7))
+        ' A message broken off after its recipients were accepted is no send.
+        Assert.Equal(4, runs.Status("CompanyA", 8))
         Assert.Contains("Centred a line longer", runs.SessionsTo("Formatted").Single().Data)
         ' A 451 keeps the e-mail queued for its retries: InProgress and unsent.
         Assert.Equal(-1, runs.Status("CompanyA", 4))
@@ -223,6 +239,9 @@ Public Class EngineTests
         Assert.Equal("Thank you for your business.", Encoding.ASCII.GetString(part("notes.txt")))
         Assert.StartsWith("Month,Hours", Encoding.ASCII.GetString(part("report.csv")))
         Assert.StartsWith("%PDF", Encoding.ASCII.GetString(part("5001.pdf")))
+        ' Attachments that fail to load on every try fail the e-mail instead of going without them.
+        Assert.Equal(4, runs.Status("CompanyA", 9))
+        Assert.Empty(runs.SessionsTo("Unloaded"))
     End Sub
 
     <Fact>

@@ -41,6 +41,10 @@ Public Class RuleTests
         Dim html As String = QuotedPrintable.ConvertToHTML(rtf)
         Assert.Contains("Hello", html)
         Assert.Contains("<b>World", html)
+        ' A quote after an address stays inside the link; characters outside the code page become references.
+        html = QuotedPrintable.ConvertToHTML("{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\fs20 see http://x.test/a""b \u915?\par}")
+        Assert.Contains("href=""http://x.test/a&quot;b"">", html)
+        Assert.Contains("&#915;", html)
     End Sub
 
     <Fact>
@@ -56,6 +60,18 @@ Public Class RuleTests
         Assert.All(draw(-7), Sub(v) Assert.True(v >= 0))
         ' Seeded from Date.Now.Ticks, which only fits an Integer unchecked.
         Activator.CreateInstance(t, True).nextInt()
+    End Sub
+
+    <Fact>
+    Public Sub CustomSendWithABadAddressFailsAlsoWithLoggingOff()
+        Dim mail As New Email("DB", 1, "a@b.test", "not an address", "", "", "s", "{\rtf1 hi}", "")
+        Log.Logging = False
+        Try
+            mail.sendCustom()
+        Finally
+            Log.Logging = True
+        End Try
+        Assert.Equal(Email.SendStatus.Failed, mail.status)
     End Sub
 
     <Fact>
