@@ -447,41 +447,48 @@ Module Monitor
                 intService = 5
         End Select
 
-        Select Case intService
-            Case 2
-                ' Status here is the value cached by the last GetServiceStatus, not a fresh read.
-                ' Stop returns without waiting, so the refresh that follows usually shows
-                ' StopPending, and a later tick picks up the final state.
-                If (mobServiceController2.Status = ServiceControllerStatus.Running) Then
-                    If (mobServiceController2.CanStop) Then
-                        mobServiceController2.Stop()
+        Try
+            Select Case intService
+                Case 2
+                    ' Status here is the value cached by the last GetServiceStatus, not a fresh read.
+                    ' Stop returns without waiting, so the refresh that follows usually shows
+                    ' StopPending, and a later tick picks up the final state.
+                    If (mobServiceController2.Status = ServiceControllerStatus.Running) Then
+                        If (mobServiceController2.CanStop) Then
+                            mobServiceController2.Stop()
+                        End If
                     End If
-                End If
-            Case 3
-                If (mobServiceController3.Status = ServiceControllerStatus.Running) Then
-                    If (mobServiceController3.CanStop) Then
-                        mobServiceController3.Stop()
+                Case 3
+                    If (mobServiceController3.Status = ServiceControllerStatus.Running) Then
+                        If (mobServiceController3.CanStop) Then
+                            mobServiceController3.Stop()
+                        End If
                     End If
-                End If
-            Case 4
-                If (mobServiceController4.Status = ServiceControllerStatus.Running) Then
-                    If (mobServiceController4.CanStop) Then
-                        mobServiceController4.Stop()
+                Case 4
+                    If (mobServiceController4.Status = ServiceControllerStatus.Running) Then
+                        If (mobServiceController4.CanStop) Then
+                            mobServiceController4.Stop()
+                        End If
                     End If
-                End If
-            Case 5
-                If (mobServiceController5.Status = ServiceControllerStatus.Running) Then
-                    If (mobServiceController5.CanStop) Then
-                        mobServiceController5.Stop()
+                Case 5
+                    If (mobServiceController5.Status = ServiceControllerStatus.Running) Then
+                        If (mobServiceController5.CanStop) Then
+                            mobServiceController5.Stop()
+                        End If
                     End If
-                End If
-            Case Else
-                If (mobServiceController1.Status = ServiceControllerStatus.Running) Then
-                    If (mobServiceController1.CanStop) Then
-                        mobServiceController1.Stop()
+                Case Else
+                    If (mobServiceController1.Status = ServiceControllerStatus.Running) Then
+                        If (mobServiceController1.CanStop) Then
+                            mobServiceController1.Stop()
+                        End If
                     End If
-                End If
-        End Select
+            End Select
+        Catch ex As InvalidOperationException
+            ' The service manager refuses a command when the service has changed state since the
+            ' last status read, or when the user lacks the rights to control it; the refusal is
+            ' shown, and the status read below puts the menu right.
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "MelraTix E-mail Engine Monitor")
+        End Try
         GetServiceStatus()
     End Sub
 
@@ -502,40 +509,44 @@ Module Monitor
                 intService = 5
         End Select
 
-        Select Case intService
-            Case 2
-                ' Pause is attempted from any state but Paused; the menu keeps Pause enabled only
-                ' while the instance is Running.
-                If (mobServiceController2.Status <> ServiceControllerStatus.Paused) Then
-                    If (mobServiceController2.CanPauseAndContinue) Then
-                        mobServiceController2.Pause()
+        Try
+            Select Case intService
+                Case 2
+                    ' Pause is attempted from any state but Paused; the menu keeps Pause enabled only
+                    ' while the instance is Running.
+                    If (mobServiceController2.Status <> ServiceControllerStatus.Paused) Then
+                        If (mobServiceController2.CanPauseAndContinue) Then
+                            mobServiceController2.Pause()
+                        End If
                     End If
-                End If
-            Case 3
-                If (mobServiceController3.Status <> ServiceControllerStatus.Paused) Then
-                    If (mobServiceController3.CanPauseAndContinue) Then
-                        mobServiceController3.Pause()
+                Case 3
+                    If (mobServiceController3.Status <> ServiceControllerStatus.Paused) Then
+                        If (mobServiceController3.CanPauseAndContinue) Then
+                            mobServiceController3.Pause()
+                        End If
                     End If
-                End If
-            Case 4
-                If (mobServiceController4.Status <> ServiceControllerStatus.Paused) Then
-                    If (mobServiceController4.CanPauseAndContinue) Then
-                        mobServiceController4.Pause()
+                Case 4
+                    If (mobServiceController4.Status <> ServiceControllerStatus.Paused) Then
+                        If (mobServiceController4.CanPauseAndContinue) Then
+                            mobServiceController4.Pause()
+                        End If
                     End If
-                End If
-            Case 5
-                If (mobServiceController5.Status <> ServiceControllerStatus.Paused) Then
-                    If (mobServiceController5.CanPauseAndContinue) Then
-                        mobServiceController5.Pause()
+                Case 5
+                    If (mobServiceController5.Status <> ServiceControllerStatus.Paused) Then
+                        If (mobServiceController5.CanPauseAndContinue) Then
+                            mobServiceController5.Pause()
+                        End If
                     End If
-                End If
-            Case Else
-                If (mobServiceController1.Status <> ServiceControllerStatus.Paused) Then
-                    If (mobServiceController1.CanPauseAndContinue) Then
-                        mobServiceController1.Pause()
+                Case Else
+                    If (mobServiceController1.Status <> ServiceControllerStatus.Paused) Then
+                        If (mobServiceController1.CanPauseAndContinue) Then
+                            mobServiceController1.Pause()
+                        End If
                     End If
-                End If
-        End Select
+            End Select
+        Catch ex As InvalidOperationException
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "MelraTix E-mail Engine Monitor")
+        End Try
         GetServiceStatus()
     End Sub
 
@@ -556,40 +567,44 @@ Module Monitor
                 intService = 5
         End Select
 
-        Select Case intService
-            Case 2
-                ' Continue is sent only from Paused, and only when the service accepts pause and
-                ' continue.
-                If (mobServiceController2.Status = ServiceControllerStatus.Paused) Then
-                    If (mobServiceController2.CanPauseAndContinue) Then
-                        mobServiceController2.Continue()
+        Try
+            Select Case intService
+                Case 2
+                    ' Continue is sent only from Paused, and only when the service accepts pause and
+                    ' continue.
+                    If (mobServiceController2.Status = ServiceControllerStatus.Paused) Then
+                        If (mobServiceController2.CanPauseAndContinue) Then
+                            mobServiceController2.Continue()
+                        End If
                     End If
-                End If
-            Case 3
-                If (mobServiceController3.Status = ServiceControllerStatus.Paused) Then
-                    If (mobServiceController3.CanPauseAndContinue) Then
-                        mobServiceController3.Continue()
+                Case 3
+                    If (mobServiceController3.Status = ServiceControllerStatus.Paused) Then
+                        If (mobServiceController3.CanPauseAndContinue) Then
+                            mobServiceController3.Continue()
+                        End If
                     End If
-                End If
-            Case 4
-                If (mobServiceController4.Status = ServiceControllerStatus.Paused) Then
-                    If (mobServiceController4.CanPauseAndContinue) Then
-                        mobServiceController4.Continue()
+                Case 4
+                    If (mobServiceController4.Status = ServiceControllerStatus.Paused) Then
+                        If (mobServiceController4.CanPauseAndContinue) Then
+                            mobServiceController4.Continue()
+                        End If
                     End If
-                End If
-            Case 5
-                If (mobServiceController5.Status = ServiceControllerStatus.Paused) Then
-                    If (mobServiceController5.CanPauseAndContinue) Then
-                        mobServiceController5.Continue()
+                Case 5
+                    If (mobServiceController5.Status = ServiceControllerStatus.Paused) Then
+                        If (mobServiceController5.CanPauseAndContinue) Then
+                            mobServiceController5.Continue()
+                        End If
                     End If
-                End If
-            Case Else
-                If (mobServiceController1.Status = ServiceControllerStatus.Paused) Then
-                    If (mobServiceController1.CanPauseAndContinue) Then
-                        mobServiceController1.Continue()
+                Case Else
+                    If (mobServiceController1.Status = ServiceControllerStatus.Paused) Then
+                        If (mobServiceController1.CanPauseAndContinue) Then
+                            mobServiceController1.Continue()
+                        End If
                     End If
-                End If
-        End Select
+            End Select
+        Catch ex As InvalidOperationException
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "MelraTix E-mail Engine Monitor")
+        End Try
         GetServiceStatus()
     End Sub
 
@@ -610,30 +625,34 @@ Module Monitor
                 intService = 5
         End Select
 
-        Select Case intService
-            Case 2
-                ' Start is sent only from Stopped. Like Stop, it does not wait for the service to
-                ' reach its new state.
-                If (mobServiceController2.Status = ServiceControllerStatus.Stopped) Then
-                    mobServiceController2.Start()
-                End If
-            Case 3
-                If (mobServiceController3.Status = ServiceControllerStatus.Stopped) Then
-                    mobServiceController3.Start()
-                End If
-            Case 4
-                If (mobServiceController4.Status = ServiceControllerStatus.Stopped) Then
-                    mobServiceController4.Start()
-                End If
-            Case 5
-                If (mobServiceController5.Status = ServiceControllerStatus.Stopped) Then
-                    mobServiceController5.Start()
-                End If
-            Case Else
-                If (mobServiceController1.Status = ServiceControllerStatus.Stopped) Then
-                    mobServiceController1.Start()
-                End If
-        End Select
+        Try
+            Select Case intService
+                Case 2
+                    ' Start is sent only from Stopped. Like Stop, it does not wait for the service to
+                    ' reach its new state.
+                    If (mobServiceController2.Status = ServiceControllerStatus.Stopped) Then
+                        mobServiceController2.Start()
+                    End If
+                Case 3
+                    If (mobServiceController3.Status = ServiceControllerStatus.Stopped) Then
+                        mobServiceController3.Start()
+                    End If
+                Case 4
+                    If (mobServiceController4.Status = ServiceControllerStatus.Stopped) Then
+                        mobServiceController4.Start()
+                    End If
+                Case 5
+                    If (mobServiceController5.Status = ServiceControllerStatus.Stopped) Then
+                        mobServiceController5.Start()
+                    End If
+                Case Else
+                    If (mobServiceController1.Status = ServiceControllerStatus.Stopped) Then
+                        mobServiceController1.Start()
+                    End If
+            End Select
+        Catch ex As InvalidOperationException
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "MelraTix E-mail Engine Monitor")
+        End Try
         GetServiceStatus()
     End Sub
 

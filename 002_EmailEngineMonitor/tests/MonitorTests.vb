@@ -44,6 +44,28 @@ Public Class MonitorTests
         Assert.Equal("E-mail Engine Monitor" & vbCrLf & "S", Await("S"))
     End Sub
 
+    ' Stopped elsewhere after the monitor's last read: the service manager refuses Stop, the
+    ' monitor says so in a message box and shows the service stopped.
+    <Fact>
+    Public Sub RefusedStopIsShownAndTheStatusReadAgain()
+        Watch(1, Install("MelraTix E-mail Engine", False, True))
+        Dim other As New ServiceController("MelraTix E-mail Engine")
+        other.Stop()
+        SpinWait.SpinUntil(Function() New ServiceController("MelraTix E-mail Engine").Status = ServiceControllerStatus.Stopped, 5000)
+        Dim shown As String = Nothing
+        Dim closer As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+        AddHandler closer.Tick, Sub()
+                                    For Each box As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                        shown = box.Text
+                                        box.Close()
+                                    Next
+                                End Sub
+        Run("StopService", New MenuItem("Stop"))
+        closer.Dispose()
+        Assert.Equal("MelraTix E-mail Engine Monitor", shown)
+        Assert.Equal("E-mail Engine Monitor" & vbCrLf & "S", Tooltip())
+    End Sub
+
     <Fact>
     Public Sub PausableServiceIsPausedAndContinued()
         Dim menu As ContextMenu = Watch(1, Install("MelraTix E-mail Engine", True, True))

@@ -7,7 +7,8 @@
 '   CanPauseAndContinue  - present only if the service accepts pause and continue
 '   displayname          - its display name, by which it is found too (see ManagedInstallerClass.vb)
 ' Status: Running while the pid in the lock file lives, Paused after Pause (the "paused" file),
-' otherwise Stopped. Stop/Pause/Continue send TERM/USR1/USR2 to that pid; Start runs the command.
+' otherwise Stopped. Stop/Pause/Continue send TERM/USR1/USR2 to that pid (like Windows', they throw
+' InvalidOperationException when it is not running); Start runs the command.
 Namespace System.ServiceProcess
 
     Public Enum ServiceControllerStatus
@@ -114,7 +115,9 @@ Namespace System.ServiceProcess
         End Function
 
         Private Sub Signal(ByVal name As String)
-            Process.Start("kill", "-" & name & " " & ProcessId()).WaitForExit()
+            Dim pid As String = ProcessId()
+            If pid = "" Then Throw New InvalidOperationException("Cannot control " & mName & " service on computer '.': the service has not been started.")
+            Process.Start("kill", "-" & name & " " & pid).WaitForExit()
         End Sub
     End Class
 
