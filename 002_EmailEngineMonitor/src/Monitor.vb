@@ -419,12 +419,17 @@ Module Monitor
 
         ' Icon precedence: any stopped instance wins, then any paused or pending one. The running
         ' icon appears only when every installed instance is running.
+        ' Each My.Resources read makes a new Icon, so the one it replaces is disposed.
+        Dim obOldIcon As System.Drawing.Icon = mobNotifyIcon.Icon
         If (Stopped) Then
             mobNotifyIcon.Icon = My.Resources.EmailStop
         ElseIf (boolSomethingPaused) Then
             mobNotifyIcon.Icon = My.Resources.EmailPaused
         Else
             mobNotifyIcon.Icon = My.Resources.EmailRunning
+        End If
+        If Not (obOldIcon Is Nothing) Then
+            obOldIcon.Dispose()
         End If
     End Sub
 
