@@ -228,7 +228,7 @@ namespace MelroVex.PdfUtil {
                                 SET @ID = SCOPE_IDENTITY()
                                 INSERT INTO PayCheckPDFDetail(PayCheckPDFID, InvoiceNumber, PageNumber, PageCount, ClientNumber, BatchID)
                                 SELECT @ID, n.InvoiceNumber, NULL, NULL, cl.ClientNumber, @BatchID
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN CheckLog cl ON cl.ID = n.InvoiceNumber
                                 SELECT @ID";
 
@@ -256,7 +256,7 @@ namespace MelroVex.PdfUtil {
                                 VALUES (@pdfID, @PDF, GETDATE(), @PageCount, @userName)
                                 INSERT INTO PayCheckPDFDetail(PayCheckPDFID, InvoiceNumber, PageNumber, PageCount, ClientNumber, BatchID)
                                 SELECT @pdfID, n.InvoiceNumber, NULL, NULL, cl.ClientNumber, @BatchID
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN CheckLog cl ON cl.ID = n.InvoiceNumber";
 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
@@ -293,14 +293,14 @@ namespace MelroVex.PdfUtil {
                                     NULL,
                                     cl.ClientNumber,
                                     @BatchID
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN CheckLog cl ON cl.ID = n.InvoiceNumber";
             // The extra batch is appended only when nextPayCheckPDFID is not -1. The conversion
             // path always passes -1 and skips it. @Max carries nextPayCheckPDFID into that batch.
-            cmd.CommandText += nextPayCheckPDFID == -1 ? "" : @" DROP TABLE @Nxt
-	                            INSERT INTO @Nxt(ID, PageCount, [Type])
-	                            SELECT i.ID,x.InvoiceNumber,1 FROM Reports i INNER JOIN @tempCheckLogID x ON x.CheckLogID = i.F
-	                            UPDATE i SET i.PayCheckPDFID = @Max FROM Reports i INNER JOIN @Nxt x ON x.type = 1 AND i.F = x.PageCount
+            cmd.CommandText += nextPayCheckPDFID == -1 ? "" : @" TRUNCATE TABLE #Nxt
+	                            INSERT INTO #Nxt(ID, PageCount, [Type])
+	                            SELECT i.ID,x.InvoiceNumber,1 FROM Reports i INNER JOIN #tempCheckLogID x ON x.CheckLogID = i.F
+	                            UPDATE i SET i.PayCheckPDFID = @Max FROM Reports i INNER JOIN #Nxt x ON x.type = 1 AND i.F = x.PageCount
 	                            UPDATE Reports set PayCheckPDFID= @ID, CheckLogID = NULL WHERE F = @ID AND CheckLogID IS NOT NULL";
                                 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
@@ -775,7 +775,7 @@ namespace MelroVex.PdfUtil {
                                 SELECT @ID=ID FROM InvoicePDF WHERE ID = SCOPE_IDENTITY()
                                 INSERT INTO InvoicePDFDetail(InvoicePDFID, InvoiceNumber, PageNumber, PageCount, ClientNumber, InvoiceFile, InvoiceSeq)
                                 SELECT @ID, n.InvoiceNumber, NULL, NULL, i.ClientNumber, i.InvoiceFile, i.InvoiceSeq
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN InvoiceHeader i ON i.ID = n.InvoiceNumber
                                 SELECT @ID";
 
@@ -800,7 +800,7 @@ namespace MelroVex.PdfUtil {
                                 VALUES (@pdfID, @PDF, GETDATE(), @PageCount, @userName)
                                 INSERT INTO InvoicePDFDetail(InvoicePDFID, InvoiceNumber, PageNumber, PageCount, ClientNumber,InvoiceFile,InvoiceSeq)
                                 SELECT @pdfID, n.InvoiceNumber, NULL, NULL, i.ClientNumber,i.InvoiceFile,i.InvoiceSeq
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN InvoiceHeader i ON i.ID = n.InvoiceNumber";
 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
@@ -835,7 +835,7 @@ namespace MelroVex.PdfUtil {
                                     i.ClientNumber,
                                     i.InvoiceFile,
                                     i.InvoiceSeq
-                                FROM @temp n
+                                FROM #temp n
                                 INNER JOIN InvoiceHeader i ON i.ID = n.InvoiceNumber";
 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
@@ -1101,7 +1101,7 @@ namespace MelroVex.PdfUtil {
             cmd.CommandTimeout = 300;
 
             cmd.CommandText = @"INSERT INTO W2PDF (PDF, Created, PageCount, CreatedBy) VALUES (@PDF, GETDATE(), @PageCount, @userName); " +
-                              "INSERT INTO W2PDFDetail(W2PDFID, W2Number, PageNumber, PageCount) SELECT SCOPE_IDENTITY(), n.W2ID, NULL, NULL FROM @temp n; SELECT SCOPE_IDENTITY()";
+                              "INSERT INTO W2PDFDetail(W2PDFID, W2Number, PageNumber, PageCount) SELECT SCOPE_IDENTITY(), n.W2ID, NULL, NULL FROM #temp n; SELECT SCOPE_IDENTITY()";
 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
             cmd.Parameters.Add("@PageCount", SqlDbType.Int).Value = PageCount;
@@ -1130,9 +1130,9 @@ namespace MelroVex.PdfUtil {
                               "WHERE ID = @W2PDFID; " +
                               "INSERT INTO W2PDFDetail(W2PDFID, W2Number, PageNumber, PageCount) " +
                               "SELECT @W2PDFID, n.W2ID, NULL, NULL " +
-                              "FROM @temp n; ";
+                              "FROM #temp n; ";
             // The extra batch runs only when nextW2Max is not -1. Conversion always passes -1.
-            cmd.CommandText += nextW2Max == -1 ? "" : "DROP TABLE @Nxt INSERT INTO @Nxt(ID, PageCount, [Type]) SELECT i.ID, i.F,2 FROM Reports i WHERE ID = @Max UPDATE i SET i.W2PDFID = @Max FROM Reports i INNER JOIN @Nxt x ON i.ID = x.ID UPDATE Reports set W2PDFID= @W2PDFID, W2ID = NULL WHERE W2ID IS NOT NULL AND W2PDFID = @W2PDFID";
+            cmd.CommandText += nextW2Max == -1 ? "" : "TRUNCATE TABLE #Nxt INSERT INTO #Nxt(ID, PageCount, [Type]) SELECT i.ID, i.F,2 FROM Reports i WHERE ID = @Max UPDATE i SET i.W2PDFID = @Max FROM Reports i INNER JOIN #Nxt x ON i.ID = x.ID UPDATE Reports set W2PDFID= @W2PDFID, W2ID = NULL WHERE W2ID IS NOT NULL AND W2PDFID = @W2PDFID";
 
             cmd.Parameters.Add("@PDF", SqlDbType.VarBinary).Value = PDF;
             cmd.Parameters.Add("@PageCount", SqlDbType.Int).Value = PageCount;
@@ -1268,7 +1268,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "SELECT * INTO @tempCheckLogID FROM @temp";
+            cmd.CommandText = "SELECT * INTO #tempCheckLogID FROM #temp";
 
             cmd.ExecuteNonQuery();
         }
@@ -1282,7 +1282,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "INSERT INTO @tempCheckLogID(CheckLogID) SELECT @CheckLogID";
+            cmd.CommandText = "INSERT INTO #tempCheckLogID(CheckLogID) SELECT @CheckLogID";
             cmd.Parameters.Add("@CheckLogID", SqlDbType.Int).SourceColumn = "CheckLogID";
 
             // No values are read back into the DataTable rows after each execution.
@@ -1300,7 +1300,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "SELECT * INTO @tempInvoiceNumber FROM @temp";
+            cmd.CommandText = "SELECT * INTO #tempInvoiceNumber FROM #temp";
 
             cmd.ExecuteNonQuery();
         }
@@ -1310,7 +1310,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "INSERT INTO @tempInvoiceNumber(InvoiceNumber) SELECT @InvoiceNumber";
+            cmd.CommandText = "INSERT INTO #tempInvoiceNumber(InvoiceNumber) SELECT @InvoiceNumber";
             cmd.Parameters.Add("@InvoiceNumber", SqlDbType.Int).SourceColumn = "InvoiceNumber";
 
             cmd.UpdatedRowSource = UpdateRowSource.None;
@@ -1327,7 +1327,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "SELECT * INTO @tempW2ID FROM @temp";
+            cmd.CommandText = "SELECT * INTO #tempW2ID FROM #temp";
 
             cmd.ExecuteNonQuery();
         }
@@ -1341,7 +1341,7 @@ namespace MelroVex.PdfUtil {
             cmd.Connection = conn;
             cmd.Transaction = trans;
 
-            cmd.CommandText = "INSERT INTO @tempW2ID(W2ID) SELECT @W2ID";
+            cmd.CommandText = "INSERT INTO #tempW2ID(W2ID) SELECT @W2ID";
             cmd.Parameters.Add("@W2ID", SqlDbType.Int).SourceColumn = "ID";
 
             foreach (DataRow row in table.Rows) {
@@ -1359,8 +1359,8 @@ namespace MelroVex.PdfUtil {
             cmd = new SqlCommand();
             cmd.Connection = conn;
 
-            cmd.CommandText = @"CREATE TABLE @temp(InvoiceNumber int PRIMARY KEY)
-                                CREATE TABLE @Nxt(PageCount int, ID int,[Type] int)";
+            cmd.CommandText = @"CREATE TABLE #temp(InvoiceNumber int PRIMARY KEY)
+                                CREATE TABLE #Nxt(PageCount int, ID int,[Type] int)";
             cmd.ExecuteNonQuery();
 
             trans = conn.BeginTransaction();
