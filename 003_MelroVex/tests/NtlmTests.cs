@@ -44,6 +44,19 @@ namespace MelroVex.Tests
 		}
 
 		[Fact]
+		public void Type3Message_LeavesTheCallersChallengeForTheNextMessage()
+		{
+			// One server challenge answered twice; the first message is gone by the second.
+			byte[] challenge = Hex(Challenge);
+			Func<string> build = () => new Type3Message { Password = "SecREt01", Challenge = challenge }.GetBase64();
+			string first = build();
+			GC.Collect();
+			GC.WaitForPendingFinalizers();
+			Assert.Equal(Challenge, Hex(challenge));
+			Assert.Equal(first, build());
+		}
+
+		[Fact]
 		public void Type3Message2_GivesNtlm2SessionResponse()
 		{
 			Type3Message2 m = new Type3Message2 { Password = "SecREt01", Challenge = Hex(Challenge), Nonce = Hex("ffffff0011223344") };

@@ -195,7 +195,7 @@ namespace MelroVex.Web
             {
                 if (key != null)
                     Array.Clear(key, 0, key.Length);
-                key = value;
+                key = value != null ? (byte[])value.Clone() : null;
             }
         }
 
@@ -221,7 +221,7 @@ namespace MelroVex.Web
         /// <param name="key"></param>
         public SecurityBufferKey(byte[] key)
         {
-            this.key = key;
+            this.key = key != null ? (byte[])key.Clone() : null;
             ValueOffset = 0;
         }
 
@@ -380,7 +380,7 @@ namespace MelroVex.Web
         /// <param name="key"></param>
         public SecurityBufferKeyExt(byte[] key)
         {
-            this.key = key;
+            this.key = key != null ? (byte[])key.Clone() : null;
             ValueOffset = 0;
         }
 
