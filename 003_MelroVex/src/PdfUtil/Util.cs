@@ -600,7 +600,7 @@ namespace MelroVex.PdfUtil {
 
         /// <summary>
         /// Packs all unconverted invoice attachments into combined files, one transaction per file.
-        /// The loop repeats until the database count reaches 0.
+        /// The loop repeats until the database count reaches 0 or the starting count is converted.
         /// </summary>
         public int ConvertInvoicePDFs() {
             int convertedDocuments = 0;
@@ -727,7 +727,7 @@ namespace MelroVex.PdfUtil {
                             ((IDisposable)pdfo).Dispose();
                         }
                     }
-                } while (dm.CountOfOldInvoicePDFs() > 0);
+                } while (convertedDocuments < countOfOldInvoicePDFs && dm.CountOfOldInvoicePDFs() > 0);
             }
             if (StatusChanged != null) {
                 StatusChanged("Finished");
@@ -996,7 +996,7 @@ namespace MelroVex.PdfUtil {
 
         /// <summary>
         /// W2 version of ConvertInvoicePDFs, using the same 10-per-query cap, page limit and
-        /// repeat-until-zero loop.
+        /// repeat-until-zero (or starting count) loop.
         /// </summary>
         public int ConvertW2PDFs() {
             int convertedDocuments = 0;
@@ -1113,7 +1113,7 @@ namespace MelroVex.PdfUtil {
                             ((IDisposable)pdfo).Dispose();
                         }
                     }
-                } while (dm.CountOfOldW2PDFs() > 0);
+                } while (convertedDocuments < countOfOldW2PDFs && dm.CountOfOldW2PDFs() > 0);
             }
             if (StatusChanged != null) {
                 StatusChanged("Finished");
