@@ -13,9 +13,9 @@ Module Monitor
     ''' <summary>
     ''' Set True once any instance is found during startup, and it stays True afterwards.
     ''' </summary>
-    Public Runnning As Boolean = False
+    Public Running As Boolean = False
     Sub Main()
-        Runnning = False
+        Running = False
         Try
 
             Try
@@ -25,7 +25,7 @@ Module Monitor
                 ' installed. A Nothing controller afterwards is how every other routine knows this
                 ' instance is absent.
                 Dim x As Boolean = mobServiceController1.CanStop
-                Runnning = True
+                Running = True
             Catch ex As Exception
                 If (mobServiceController1 IsNot Nothing) Then
                     mobServiceController1.Dispose()
@@ -36,7 +36,7 @@ Module Monitor
             Try
                 mobServiceController2 = New ServiceController("MelraTix E-mail Engine 2")
                 Dim x As Boolean = mobServiceController2.CanStop
-                Runnning = True
+                Running = True
             Catch ex As Exception
                 If (mobServiceController2 IsNot Nothing) Then
                     mobServiceController2.Dispose()
@@ -47,7 +47,7 @@ Module Monitor
             Try
                 mobServiceController3 = New ServiceController("MelraTix E-mail Engine 3")
                 Dim x As Boolean = mobServiceController3.CanStop
-                Runnning = True
+                Running = True
             Catch ex As Exception
                 If (mobServiceController3 IsNot Nothing) Then
                     mobServiceController3.Dispose()
@@ -58,7 +58,7 @@ Module Monitor
             Try
                 mobServiceController4 = New ServiceController("MelraTix E-mail Engine 4")
                 Dim x As Boolean = mobServiceController4.CanStop
-                Runnning = True
+                Running = True
             Catch ex As Exception
                 If (mobServiceController4 IsNot Nothing) Then
                     mobServiceController4.Dispose()
@@ -69,7 +69,7 @@ Module Monitor
             Try
                 mobServiceController5 = New ServiceController("MelraTix E-mail Engine 5")
                 Dim x As Boolean = mobServiceController5.CanStop
-                Runnning = True
+                Running = True
             Catch ex As Exception
                 If (mobServiceController5 IsNot Nothing) Then
                     mobServiceController5.Dispose()
@@ -77,9 +77,9 @@ Module Monitor
                 mobServiceController5 = Nothing
             End Try
 
-            ' Runnning is True when at least one of the five lookups succeeded; the tray icon
+            ' Running is True when at least one of the five lookups succeeded; the tray icon
             ' starts only if some instance exists.
-            If Not (Runnning) Then
+            If Not (Running) Then
                 MsgBox("MelraTix E-mail Engine Service was not found. Please install and try again.", , "MelraTix E-mail Engine Monitor")
                 Exit Sub
             End If
@@ -103,7 +103,7 @@ Module Monitor
             ' for the first tick.
             GetServiceStatus()
 
-            Runnning = True
+            Running = True
 
             ' Runs a message loop with no form, which keeps the tray icon and its menu alive. It
             ' returns only after Application.Exit in ExitController.
