@@ -215,20 +215,20 @@ Module Monitor
                     mobContextMenu.MenuItems(1).Enabled = False
                     mobContextMenu.MenuItems(2).Enabled = True
                     mobContextMenu.MenuItems(3).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P"
+                    mobNotifyIcon.Text &= vbCrLf & "P"
                     boolSomethingPaused = True
                 Case ServiceControllerStatus.Running
                     mobContextMenu.MenuItems(0).Enabled = True
                     mobContextMenu.MenuItems(1).Enabled = True
                     mobContextMenu.MenuItems(2).Enabled = False
                     mobContextMenu.MenuItems(3).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "R"
+                    mobNotifyIcon.Text &= vbCrLf & "R"
                 Case ServiceControllerStatus.Stopped
                     mobContextMenu.MenuItems(0).Enabled = False
                     mobContextMenu.MenuItems(1).Enabled = False
                     mobContextMenu.MenuItems(2).Enabled = False
                     mobContextMenu.MenuItems(3).Enabled = True
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "S"
+                    mobNotifyIcon.Text &= vbCrLf & "S"
                     Stopped = True
                 ' Pending states share the "P" code and the paused flag with Paused, so neither
                 ' the tooltip nor the icon tells them apart. All four commands stay disabled until
@@ -241,7 +241,7 @@ Module Monitor
                     mobContextMenu.MenuItems(1).Enabled = False
                     mobContextMenu.MenuItems(2).Enabled = False
                     mobContextMenu.MenuItems(3).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P"
+                    mobNotifyIcon.Text &= vbCrLf & "P"
                     boolSomethingPaused = True
             End Select
 
@@ -261,20 +261,20 @@ Module Monitor
                     mobContextMenu.MenuItems(5).Enabled = False
                     mobContextMenu.MenuItems(6).Enabled = True
                     mobContextMenu.MenuItems(7).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P2"
+                    mobNotifyIcon.Text &= vbCrLf & "P2"
                     boolSomethingPaused = True
                 Case ServiceControllerStatus.Running
                     mobContextMenu.MenuItems(4).Enabled = True
                     mobContextMenu.MenuItems(5).Enabled = True
                     mobContextMenu.MenuItems(6).Enabled = False
                     mobContextMenu.MenuItems(7).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "R2"
+                    mobNotifyIcon.Text &= vbCrLf & "R2"
                 Case ServiceControllerStatus.Stopped
                     mobContextMenu.MenuItems(4).Enabled = False
                     mobContextMenu.MenuItems(5).Enabled = False
                     mobContextMenu.MenuItems(6).Enabled = False
                     mobContextMenu.MenuItems(7).Enabled = True
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "S2"
+                    mobNotifyIcon.Text &= vbCrLf & "S2"
                     Stopped = True
                 Case ServiceControllerStatus.StartPending, _
                     ServiceControllerStatus.StopPending, _
@@ -284,7 +284,7 @@ Module Monitor
                     mobContextMenu.MenuItems(5).Enabled = False
                     mobContextMenu.MenuItems(6).Enabled = False
                     mobContextMenu.MenuItems(7).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P2"
+                    mobNotifyIcon.Text &= vbCrLf & "P2"
                     boolSomethingPaused = True
             End Select
 
@@ -302,20 +302,20 @@ Module Monitor
                     mobContextMenu.MenuItems(9).Enabled = False
                     mobContextMenu.MenuItems(10).Enabled = True
                     mobContextMenu.MenuItems(11).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P3"
+                    mobNotifyIcon.Text &= vbCrLf & "P3"
                     boolSomethingPaused = True
                 Case ServiceControllerStatus.Running
                     mobContextMenu.MenuItems(8).Enabled = True
                     mobContextMenu.MenuItems(9).Enabled = True
                     mobContextMenu.MenuItems(10).Enabled = False
                     mobContextMenu.MenuItems(11).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "R3"
+                    mobNotifyIcon.Text &= vbCrLf & "R3"
                 Case ServiceControllerStatus.Stopped
                     mobContextMenu.MenuItems(8).Enabled = False
                     mobContextMenu.MenuItems(9).Enabled = False
                     mobContextMenu.MenuItems(10).Enabled = False
                     mobContextMenu.MenuItems(11).Enabled = True
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "S3"
+                    mobNotifyIcon.Text &= vbCrLf & "S3"
                     Stopped = True
                 Case ServiceControllerStatus.StartPending, _
                      ServiceControllerStatus.StopPending, _
@@ -325,7 +325,7 @@ Module Monitor
                     mobContextMenu.MenuItems(9).Enabled = False
                     mobContextMenu.MenuItems(10).Enabled = False
                     mobContextMenu.MenuItems(11).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P3"
+                    mobNotifyIcon.Text &= vbCrLf & "P3"
                     boolSomethingPaused = True
             End Select
 
@@ -343,20 +343,20 @@ Module Monitor
                     mobContextMenu.MenuItems(13).Enabled = False
                     mobContextMenu.MenuItems(14).Enabled = True
                     mobContextMenu.MenuItems(15).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P4"
+                    mobNotifyIcon.Text &= vbCrLf & "P4"
                     boolSomethingPaused = True
                 Case ServiceControllerStatus.Running
                     mobContextMenu.MenuItems(12).Enabled = True
                     mobContextMenu.MenuItems(13).Enabled = True
                     mobContextMenu.MenuItems(14).Enabled = False
                     mobContextMenu.MenuItems(15).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "R4"
+                    mobNotifyIcon.Text &= vbCrLf & "R4"
                 Case ServiceControllerStatus.Stopped
                     mobContextMenu.MenuItems(12).Enabled = False
                     mobContextMenu.MenuItems(13).Enabled = False
                     mobContextMenu.MenuItems(14).Enabled = False
                     mobContextMenu.MenuItems(15).Enabled = True
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "S4"
+                    mobNotifyIcon.Text &= vbCrLf & "S4"
                     Stopped = True
                 Case ServiceControllerStatus.StartPending, _
                     ServiceControllerStatus.StopPending, _
@@ -366,7 +366,7 @@ Module Monitor
                     mobContextMenu.MenuItems(13).Enabled = False
                     mobContextMenu.MenuItems(14).Enabled = False
                     mobContextMenu.MenuItems(15).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P4"
+                    mobNotifyIcon.Text &= vbCrLf & "P4"
                     boolSomethingPaused = True
             End Select
 
@@ -384,20 +384,20 @@ Module Monitor
                     mobContextMenu.MenuItems(17).Enabled = False
                     mobContextMenu.MenuItems(18).Enabled = True
                     mobContextMenu.MenuItems(19).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P5"
+                    mobNotifyIcon.Text &= vbCrLf & "P5"
                     boolSomethingPaused = True
                 Case ServiceControllerStatus.Running
                     mobContextMenu.MenuItems(16).Enabled = True
                     mobContextMenu.MenuItems(17).Enabled = True
                     mobContextMenu.MenuItems(18).Enabled = False
                     mobContextMenu.MenuItems(19).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "R5"
+                    mobNotifyIcon.Text &= vbCrLf & "R5"
                 Case ServiceControllerStatus.Stopped
                     mobContextMenu.MenuItems(16).Enabled = False
                     mobContextMenu.MenuItems(17).Enabled = False
                     mobContextMenu.MenuItems(18).Enabled = False
                     mobContextMenu.MenuItems(19).Enabled = True
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "S5"
+                    mobNotifyIcon.Text &= vbCrLf & "S5"
                     Stopped = True
                 Case ServiceControllerStatus.StartPending, _
                  ServiceControllerStatus.StopPending, _
@@ -407,7 +407,7 @@ Module Monitor
                     mobContextMenu.MenuItems(17).Enabled = False
                     mobContextMenu.MenuItems(18).Enabled = False
                     mobContextMenu.MenuItems(19).Enabled = False
-                    mobNotifyIcon.Text &= Chr(13) & Chr(10) & "P5"
+                    mobNotifyIcon.Text &= vbCrLf & "P5"
                     boolSomethingPaused = True
             End Select
 
