@@ -93,7 +93,7 @@ Module Monitor
             CreateMenu()
             mobNotifyIcon.ContextMenu = mobContextMenu
 
-            ' The timer starts before the first status read. Its Elapsed handler calls
+            ' The timer starts before the first status read. Its Tick handler calls
             ' GetServiceStatus every 5000 ms until Exit stops it.
             SetUpTimer()
 
@@ -691,7 +691,7 @@ Module Monitor
     End Sub
 
     'Timer interval elapsed
-    Public Sub mobTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles mobTimer.Tick
+    Public Sub mobTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mobTimer.Tick
         GetServiceStatus()
     End Sub
 
