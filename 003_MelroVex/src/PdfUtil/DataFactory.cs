@@ -1109,7 +1109,7 @@ namespace MelroVex.PdfUtil {
 
             // SCOPE_IDENTITY() returns numeric, so Convert.ToInt32 is needed before the value can
             // be treated as int.
-            fID = (Int32)Convert.ToInt32(cmd.ExecuteScalar());
+            fID = Convert.ToInt32(cmd.ExecuteScalar());
 
             return fID;
         }

@@ -546,7 +546,7 @@ namespace MelroVex.PdfUtil
 
         private bool IsBlank(object obj)
         {
-            return (obj == null || obj == DBNull.Value || (obj is string && string.IsNullOrEmpty(obj.ToString()) == true)) ? true : false;
+            return obj == null || obj == DBNull.Value || (obj is string && string.IsNullOrEmpty(obj.ToString()) == true);
         }
         #endregion
     }

@@ -40,7 +40,7 @@ namespace MelroVex.PdfUtil {
         }
 
         public Util(string ServerName, string DatabaseName, string UserName = "", string Password = "") {
-            dataFactory = (IDataFactory)new DataFactory(ServerName, DatabaseName, UserName, Password);
+            dataFactory = new DataFactory(ServerName, DatabaseName, UserName, Password);
         }
 
         /// <summary>
@@ -180,7 +180,7 @@ namespace MelroVex.PdfUtil {
                                     GC.Collect();
                                 } finally {
                                     if (pdfo != null) {
-                                        ((IDisposable)pdfo).Dispose();
+                                        pdfo.Dispose();
                                     }
                                 }
                             }
@@ -205,7 +205,7 @@ namespace MelroVex.PdfUtil {
                         }
                     } finally {
                         if (pdf != null) {
-                            ((IDisposable)pdf).Dispose();
+                            pdf.Dispose();
                         }
                     }
                     // The source file is deleted only after its commit succeeds. A failed delete
@@ -313,7 +313,7 @@ namespace MelroVex.PdfUtil {
                                         }
                                     } finally {
                                         if (sourcePdf != null) {
-                                            ((IDisposable)sourcePdf).Dispose();
+                                            sourcePdf.Dispose();
                                         }
                                     }
 
@@ -348,7 +348,7 @@ namespace MelroVex.PdfUtil {
                                 checkLogIdTable.Clear();
                             } finally {
                                 if (pdfo != null) {
-                                    ((IDisposable)pdfo).Dispose();
+                                    pdfo.Dispose();
                                 }
                             }
                         }
@@ -559,7 +559,7 @@ namespace MelroVex.PdfUtil {
                                     GC.Collect();
                                 } finally {
                                     if (pdfo != null) {
-                                        ((IDisposable)pdfo).Dispose();
+                                        pdfo.Dispose();
                                     }
                                 }
                             }
@@ -580,7 +580,7 @@ namespace MelroVex.PdfUtil {
                         }
                     } finally {
                         if (pdf != null) {
-                            ((IDisposable)pdf).Dispose();
+                            pdf.Dispose();
                         }
                     }
                     if (System.IO.File.Exists(FilePath + "." + pdfCount)) {
@@ -676,7 +676,7 @@ namespace MelroVex.PdfUtil {
                                         }
                                     } finally {
                                         if (pdfSingle != null) {
-                                            ((IDisposable)pdfSingle).Dispose();
+                                            pdfSingle.Dispose();
                                         }
                                     }
                                     invoiceNumberTable.Rows.Add(InvoiceNumber);
@@ -724,7 +724,7 @@ namespace MelroVex.PdfUtil {
                         invoiceNumberTable.Clear();
                     } finally {
                         if (pdfo != null) {
-                            ((IDisposable)pdfo).Dispose();
+                            pdfo.Dispose();
                         }
                     }
                 } while (convertedDocuments < countOfOldInvoicePDFs && dm.CountOfOldInvoicePDFs() > 0);
@@ -777,7 +777,7 @@ namespace MelroVex.PdfUtil {
                                 }
                             } finally {
                                 if (LoopPdfDocument != null) {
-                                    ((IDisposable)LoopPdfDocument).Dispose();
+                                    LoopPdfDocument.Dispose();
                                 }
                             }
                         }
@@ -839,7 +839,7 @@ namespace MelroVex.PdfUtil {
                                 }
                             } finally {
                                 if (LoopPdfDocument != null) {
-                                    ((IDisposable)LoopPdfDocument).Dispose();
+                                    LoopPdfDocument.Dispose();
                                 }
 
                             }
@@ -955,7 +955,7 @@ namespace MelroVex.PdfUtil {
                                 GC.Collect();
                             } finally {
                                 if (pdfo != null) {
-                                    ((IDisposable)pdfo).Dispose();
+                                    pdfo.Dispose();
                                 }
                             }
                         }
@@ -977,7 +977,7 @@ namespace MelroVex.PdfUtil {
                     }
                 } finally {
                     if (pdf != null) {
-                        ((IDisposable)pdf).Dispose();
+                        pdf.Dispose();
                     }
                 }
                 if (System.IO.File.Exists(FilePath)) {
@@ -1061,7 +1061,7 @@ namespace MelroVex.PdfUtil {
                                         }
                                     } finally {
                                         if (pdfSingle != null) {
-                                            ((IDisposable)pdfSingle).Dispose();
+                                            pdfSingle.Dispose();
                                         }
                                     }
                                     w2IdTable.Rows.Add(ID);
@@ -1110,7 +1110,7 @@ namespace MelroVex.PdfUtil {
                         w2IdTable.Clear();
                     } finally {
                         if (pdfo != null) {
-                            ((IDisposable)pdfo).Dispose();
+                            pdfo.Dispose();
                         }
                     }
                 } while (convertedDocuments < countOfOldW2PDFs && dm.CountOfOldW2PDFs() > 0);

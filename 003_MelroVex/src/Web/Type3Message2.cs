@@ -15,7 +15,7 @@ namespace MelroVex.Web
 		public Type3Message2()
 		{
 			RandomNumberGenerator rndGen = RandomNumberGenerator.Create();
-			Nonce = (SecurityBufferKey)new byte[8];
+			Nonce = new byte[8];
 			rndGen.GetBytes(Nonce.Key);
 
 			Flags =
