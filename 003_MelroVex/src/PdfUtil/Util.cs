@@ -67,7 +67,7 @@ namespace MelroVex.PdfUtil {
 
                 // lastItem keeps its value across loop passes and across source files, so a check
                 // that spans a file boundary is still kept together.
-                int lastItem = -1, crrItem, nextPdfid = -1;
+                int lastItem = -1, currentItem, nextPdfid = -1;
                 for (; pdfCount <= Amount; pdfCount++) {
                     PdfDocument pdf = PdfReader.Open(FilePath + "." + pdfCount, PdfDocumentOpenMode.Import);
                     try {
@@ -117,19 +117,19 @@ namespace MelroVex.PdfUtil {
                                         continue;
                                     }
                                     pdfo.Fonts = PdfFonts;
-                                    crrItem = GetItemFromPage(pdf.Pages[j], "CheckLogID");
+                                    currentItem = GetItemFromPage(pdf.Pages[j], "CheckLogID");
                                     // Pages keep being added past the limit while the next page
                                     // has the same CheckLogID, so one check never spans two
                                     // combined files. Example: at 120 pages, a 3-page check is
                                     // added whole, for 123 pages.
-                                    while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == crrItem)) {
-                                        lastItem = crrItem;
+                                    while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == currentItem)) {
+                                        lastItem = currentItem;
                                         // A look-ahead at the next page's ID. -1 at the end of the
                                         // input ends the "same item" condition.
                                         if (j + 1 < pdf.PageCount) {
-                                            crrItem = GetItemFromPage(pdf.Pages[j + 1], "CheckLogID");
+                                            currentItem = GetItemFromPage(pdf.Pages[j + 1], "CheckLogID");
                                         } else {
-                                            crrItem = -1;
+                                            currentItem = -1;
                                         }
                                         // Every page must carry an ID, either as a page element or
                                         // as marker text.
@@ -232,7 +232,7 @@ namespace MelroVex.PdfUtil {
         /// </summary>
         public int ConvertPayCheckPDFs() {
             int convertedDocuments = 0;
-            int crrIndex;
+            int checkIndex;
             
             using (IDataManager dm = dataFactory.CreateDataManager()) {
                 System.Data.DataTable pdfBatchIDs = dm.SelectBatchesThatHavePDFs();
@@ -255,7 +255,7 @@ namespace MelroVex.PdfUtil {
                 var pdfNumberOfRecords = 1;
                 foreach (DataRow pdfBatchID in pdfBatchIDs.Rows) {
                     dm.BeginTransaction();
-                    crrIndex = 0;
+                    checkIndex = 0;
                     try {
                         MemoryStream pdfByteStream = null;
                         System.Data.DataTable pdfData = dm.SelectExistingPayCheckPDF();
@@ -265,9 +265,9 @@ namespace MelroVex.PdfUtil {
                         var checkLogIdTable = new DataTable();
                         checkLogIdTable.Columns.Add("CheckLogID", typeof(int));
                         System.Data.DataTable checkLogIdTableListing = dm.SelectCheckLogIDsForBatch((int)pdfBatchID["BatchLogID"]);
-                        // crrIndex moves forward only inside the while loop. Each pass saves one
+                        // checkIndex moves forward only inside the while loop. Each pass saves one
                         // combined file.
-                        for (crrIndex = 0; crrIndex < checkLogIdTableListing.Rows.Count;) {
+                        for (checkIndex = 0; checkIndex < checkLogIdTableListing.Rows.Count;) {
                             PdfDocument pdfo = pdfByteStream == null ? new PdfDocument() : PdfReader.Open(pdfByteStream, PdfDocumentOpenMode.Modify);
                             try {
                                 if (pdfByteStream == null) {
@@ -293,12 +293,12 @@ namespace MelroVex.PdfUtil {
                                 // There is no keep-together rule here. Each old attachment is
                                 // added whole, so a file can go past the limit by the page count
                                 // of its last document.
-                                while (crrIndex < checkLogIdTableListing.Rows.Count && (newPageCount < MAXFILESIZE)) {
-                                    int CheckLogID = (int)checkLogIdTableListing.Rows[crrIndex]["CheckLogID"];
+                                while (checkIndex < checkLogIdTableListing.Rows.Count && (newPageCount < MAXFILESIZE)) {
+                                    int CheckLogID = (int)checkLogIdTableListing.Rows[checkIndex]["CheckLogID"];
                                     byte[] buffer = dm.SelectOldPayCheckPDF(CheckLogID);
                                     // IDs with no Reports row are skipped without being recorded.
                                     if (buffer == null) {
-                                        crrIndex++;
+                                        checkIndex++;
                                         continue;
                                     }
                                     var sourceByteStream = new MemoryStream();
@@ -319,12 +319,12 @@ namespace MelroVex.PdfUtil {
 
                                     checkLogIdTable.Rows.Add(CheckLogID);
                                     newPageCount = pdfo.PageCount;
-                                    crrIndex++;
+                                    checkIndex++;
                                     convertedDocuments++;
                                     if (StatusChanged != null) {
-                                        StatusChanged("BatchID: " + pdfBatchID["BatchLogID"] + " (" + pdfNumberOfRecords + " of " + pdfBatchIDs.Rows.Count + ") Processed " + crrIndex + " checks of " + checkLogIdTableListing.Rows.Count + " (" + convertedDocuments + " total of " + countOfOldPayCheckPDFs + ")");
+                                        StatusChanged("BatchID: " + pdfBatchID["BatchLogID"] + " (" + pdfNumberOfRecords + " of " + pdfBatchIDs.Rows.Count + ") Processed " + checkIndex + " checks of " + checkLogIdTableListing.Rows.Count + " (" + convertedDocuments + " total of " + countOfOldPayCheckPDFs + ")");
                                     } else {
-                                        System.Console.WriteLine("BatchID: " + pdfBatchID["BatchLogID"] + " (" + pdfNumberOfRecords + " of " + pdfBatchIDs.Rows.Count + ") Processed " + crrIndex + " checks of " + checkLogIdTableListing.Rows.Count + " (" + convertedDocuments + " total of " + countOfOldPayCheckPDFs + ")");
+                                        System.Console.WriteLine("BatchID: " + pdfBatchID["BatchLogID"] + " (" + pdfNumberOfRecords + " of " + pdfBatchIDs.Rows.Count + ") Processed " + checkIndex + " checks of " + checkLogIdTableListing.Rows.Count + " (" + convertedDocuments + " total of " + countOfOldPayCheckPDFs + ")");
                                     }
                                 }
                                 pdfo.Compress(true, true, true);
@@ -391,13 +391,13 @@ namespace MelroVex.PdfUtil {
         /// </summary>
         public byte[] GetPayCheckPDF(int CheckLogID) {
             using (IDataManager dm = dataFactory.CreateDataManager()) {
-                PdfDataRow rp = dm.SelectPayCheckPDFChunk(CheckLogID);
-                if (rp.Pdf == null) {
+                PdfDataRow chunk = dm.SelectPayCheckPDFChunk(CheckLogID);
+                if (chunk.Pdf == null) {
                     throw new Exception("No PDF associated with this CheckLogID.");
                 }
                 // Decode falls back to the raw bytes when they do not inflate, so blobs stored
                 // without compression still open.
-                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(rp.Pdf), PdfDocumentOpenMode.Import)) {
+                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(chunk.Pdf), PdfDocumentOpenMode.Import)) {
                     using (PdfDocument pdf = new PdfDocument()) {
                         pdf.Version = 14;
                         pdf.Info.Title = "Paycheck";
@@ -405,7 +405,7 @@ namespace MelroVex.PdfUtil {
                         pdf.Info.Author = "WinTeam";
                         pdf.Info.Elements.SetString("/Producer", "WinTeam");
 
-                        AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, rp.PageNumber, rp.PageCount, "CheckLogID");
+                        AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, chunk.PageNumber, chunk.PageCount, "CheckLogID");
                         // The detail range can exist while no page in it carries this ID. That
                         // case is reported here instead of returning an empty PDF.
                         if (pdf.PageCount == 0) {
@@ -434,11 +434,11 @@ namespace MelroVex.PdfUtil {
         /// </summary>
         public byte[] GetPayCheckPDFNoFonts(int CheckLogID) {
             using (IDataManager dm = dataFactory.CreateDataManager()) {
-                PdfDataRow rp = dm.SelectPayCheckPDFChunk(CheckLogID);
-                if (rp.Pdf == null) {
+                PdfDataRow chunk = dm.SelectPayCheckPDFChunk(CheckLogID);
+                if (chunk.Pdf == null) {
                     throw new Exception("No PDF associated with this CheckLogID.");
                 }
-                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(rp.Pdf), PdfDocumentOpenMode.Import)) {
+                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(chunk.Pdf), PdfDocumentOpenMode.Import)) {
                     using (PdfDocument pdf = new PdfDocument()) {
                         pdf.Version = 14;
                         pdf.Info.Title = "Paycheck";
@@ -446,7 +446,7 @@ namespace MelroVex.PdfUtil {
                         pdf.Info.Author = "WinTeam";
                         pdf.Info.Elements.SetString("/Producer", "WinTeam");
 
-                        AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, rp.PageNumber, rp.PageCount, "CheckLogID");
+                        AddPagesFromPDF(firstReportPdfDocument, pdf, CheckLogID, chunk.PageNumber, chunk.PageCount, "CheckLogID");
                         if (pdf.PageCount == 0) {
                             throw new Exception("Could not find associated PDF for this CheckLogID.");
                         }
@@ -477,7 +477,7 @@ namespace MelroVex.PdfUtil {
                     PdfFonts.Add((string)PdfFontsTable.Rows[i]["FontName"], new DBFont((string)PdfFontsTable.Rows[i]["FontName"], (byte[])PdfFontsTable.Rows[i]["Font"], false));
                 }
 
-                int lastItem = -1, crrItem, nextPdfid = -1;
+                int lastItem = -1, currentItem, nextPdfid = -1;
                 for (; pdfCount <= Amount; pdfCount++) {
                     PdfDocument pdf = PdfReader.Open(FilePath + "." + pdfCount, PdfDocumentOpenMode.Import);
                     try {
@@ -515,15 +515,15 @@ namespace MelroVex.PdfUtil {
                                         continue;
                                     }
                                     pdfo.Fonts = PdfFonts;
-                                    crrItem = GetItemFromPage(pdf.Pages[j], "InvoiceNumber");
+                                    currentItem = GetItemFromPage(pdf.Pages[j], "InvoiceNumber");
                                     // Pages are kept together by InvoiceNumber, so one invoice
                                     // stays in a single combined file even past the limit.
-                                    while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == crrItem)) {
-                                        lastItem = crrItem;
+                                    while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == currentItem)) {
+                                        lastItem = currentItem;
                                         if (j + 1 < pdf.PageCount) {
-                                            crrItem = GetItemFromPage(pdf.Pages[j + 1], "InvoiceNumber");
+                                            currentItem = GetItemFromPage(pdf.Pages[j + 1], "InvoiceNumber");
                                         } else {
-                                            crrItem = -1;
+                                            currentItem = -1;
                                         }
                                         if (lastItem < 0) {
                                             throw new Exception("Specified PDF is missing InvoiceNumber on page " + (j + 1) + ".");
@@ -754,9 +754,9 @@ namespace MelroVex.PdfUtil {
                     if (InvoiceNumbers.Length == 1) {
                         // No null check is made here, so an unknown single number fails inside
                         // Decode or PdfReader instead of with a clear message.
-                        PdfDataRow rp = dm.SelectInvoicePDFChunk(InvoiceNumbers[0]);
-                        using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(rp.Pdf), PdfDocumentOpenMode.Import)) {
-                            AddPagesFromPDF(firstReportPdfDocument, pdf, InvoiceNumbers[0], rp.PageNumber, rp.PageCount, "InvoiceNumber");
+                        PdfDataRow chunk = dm.SelectInvoicePDFChunk(InvoiceNumbers[0]);
+                        using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(chunk.Pdf), PdfDocumentOpenMode.Import)) {
+                            AddPagesFromPDF(firstReportPdfDocument, pdf, InvoiceNumbers[0], chunk.PageNumber, chunk.PageCount, "InvoiceNumber");
                         }
                     } else {
                         System.Collections.Generic.List<PdfDataRow> Rows = dm.SelectInvoicePDFChunks(InvoiceNumbers, ignoreInvalidInvoices);
@@ -817,9 +817,9 @@ namespace MelroVex.PdfUtil {
                     pdf.Info.Elements.SetString("/Producer", "WinTeam");
                     int iterator = 1;
                     if (InvoiceNumbers.Length == 1) {
-                        PdfDataRow rp = dm.SelectInvoicePDFChunk(InvoiceNumbers[0]);
-                        using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(rp.Pdf), PdfDocumentOpenMode.Import)) {
-                            AddPagesFromPDF(firstReportPdfDocument, pdf, InvoiceNumbers[0], rp.PageNumber, rp.PageCount, "InvoiceNumber");
+                        PdfDataRow chunk = dm.SelectInvoicePDFChunk(InvoiceNumbers[0]);
+                        using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(chunk.Pdf), PdfDocumentOpenMode.Import)) {
+                            AddPagesFromPDF(firstReportPdfDocument, pdf, InvoiceNumbers[0], chunk.PageNumber, chunk.PageCount, "InvoiceNumber");
                         }
                     } else {
                         System.Collections.Generic.List<PdfDataRow> Rows = dm.SelectInvoicePDFChunks(InvoiceNumbers, ignoreInvalidInvoices);
@@ -874,7 +874,7 @@ namespace MelroVex.PdfUtil {
                     PdfFonts.Add((string)PdfFontsTable.Rows[i]["FontName"], new DBFont((string)PdfFontsTable.Rows[i]["FontName"], (byte[])PdfFontsTable.Rows[i]["Font"], false));
                 }
 
-                int lastItem = -1, crrItem, nextW2Max = -1;
+                int lastItem = -1, currentItem, nextW2Max = -1;
                 PdfDocument pdf = PdfReader.Open(FilePath, PdfDocumentOpenMode.Import);
                 try {
                     MemoryStream pdfByteStream = null;
@@ -911,15 +911,15 @@ namespace MelroVex.PdfUtil {
                                     continue;
                                 }
                                 pdfo.Fonts = PdfFonts;
-                                crrItem = GetItemFromPage(pdf.Pages[j], "W2ID");
+                                currentItem = GetItemFromPage(pdf.Pages[j], "W2ID");
                                 // Pages are kept together by W2ID, so a multi-page W2 stays in one
                                 // combined file.
-                                while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == crrItem)) {
-                                    lastItem = crrItem;
+                                while (j < pdf.PageCount && (newPageCount < MAXFILESIZE || lastItem == currentItem)) {
+                                    lastItem = currentItem;
                                     if (j + 1 < pdf.PageCount) {
-                                        crrItem = GetItemFromPage(pdf.Pages[j + 1], "W2ID");
+                                        currentItem = GetItemFromPage(pdf.Pages[j + 1], "W2ID");
                                     } else {
-                                        crrItem = -1;
+                                        currentItem = -1;
                                     }
                                     if (lastItem < 0) {
                                         throw new Exception("Specified PDF is missing W2ID on page " + (j + 1) + ".");
@@ -1129,18 +1129,18 @@ namespace MelroVex.PdfUtil {
         /// </summary>
         public byte[] GetW2PDF(int W2ID) {
             using (IDataManager dm = dataFactory.CreateDataManager()) {
-                PdfDataRow rp = dm.SelectW2PDFChunk(W2ID);
-                if (rp.Pdf == null) {
+                PdfDataRow chunk = dm.SelectW2PDFChunk(W2ID);
+                if (chunk.Pdf == null) {
                     throw new Exception("No PDF associated with this W2ID.");
                 }
-                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(rp.Pdf), PdfDocumentOpenMode.Import)) {
+                using (PdfDocument firstReportPdfDocument = PdfReader.Open(Decode(chunk.Pdf), PdfDocumentOpenMode.Import)) {
                     using (PdfDocument pdf = new PdfDocument()) {
                         pdf.Version = 14;
                         pdf.Info.Title = "W2";
                         pdf.Info.Creator = "WinTeam";
                         pdf.Info.Author = "WinTeam";
                         pdf.Info.Elements.SetString("/Producer", "WinTeam");
-                        AddPagesFromPDF(firstReportPdfDocument, pdf, W2ID, rp.PageNumber, rp.PageCount, "W2ID");
+                        AddPagesFromPDF(firstReportPdfDocument, pdf, W2ID, chunk.PageNumber, chunk.PageCount, "W2ID");
                         if (pdf.PageCount == 0) {
                             throw new Exception("Could not find associated PDF for this W2ID.");
                         }
