@@ -28,25 +28,25 @@ namespace MelroVex.Web {
         public TargetInformation(byte[] data, int valueOffset) {
             // The first UInt16 picks the field (2, 1, 4 or 3) and the second gives the value's
             // byte count. Both are little-endian.
-            int len = BitConverterLE.ToUInt16(data, valueOffset);
-            int maxLen = BitConverterLE.ToUInt16(data, valueOffset + 2);
-            Read(data, len, valueOffset + 4, maxLen);
+            int type = BitConverterLE.ToUInt16(data, valueOffset);
+            int length = BitConverterLE.ToUInt16(data, valueOffset + 2);
+            Read(data, type, valueOffset + 4, length);
             // Skips the header and value. For example, a 10-byte value moves the offset on by 14.
-            valueOffset += 4 + maxLen;
+            valueOffset += 4 + length;
 
-            len = BitConverterLE.ToUInt16(data, valueOffset);
-            maxLen = BitConverterLE.ToUInt16(data, valueOffset + 2);
-            Read(data, len, valueOffset + 4, maxLen);
-            valueOffset += 4 + maxLen;
+            type = BitConverterLE.ToUInt16(data, valueOffset);
+            length = BitConverterLE.ToUInt16(data, valueOffset + 2);
+            Read(data, type, valueOffset + 4, length);
+            valueOffset += 4 + length;
 
-            len = BitConverterLE.ToUInt16(data, valueOffset);
-            maxLen = BitConverterLE.ToUInt16(data, valueOffset + 2);
-            Read(data, len, valueOffset + 4, maxLen);
-            valueOffset += 4 + maxLen;
+            type = BitConverterLE.ToUInt16(data, valueOffset);
+            length = BitConverterLE.ToUInt16(data, valueOffset + 2);
+            Read(data, type, valueOffset + 4, length);
+            valueOffset += 4 + length;
 
-            len = BitConverterLE.ToUInt16(data, valueOffset);
-            maxLen = BitConverterLE.ToUInt16(data, valueOffset + 2);
-            Read(data, len, valueOffset + 4, maxLen);
+            type = BitConverterLE.ToUInt16(data, valueOffset);
+            length = BitConverterLE.ToUInt16(data, valueOffset + 2);
+            Read(data, type, valueOffset + 4, length);
         }
 
         /// <summary>
@@ -102,44 +102,44 @@ namespace MelroVex.Web {
 
             // Entry order is domain (2), server (1), DNS domain (4), DNS server (3), each as type,
             // byte length, then UTF-16LE text.
-            int valueLen = valueOffset;
-            data[valueLen++] = 0x02;
-            data[valueLen++] = 0x00;
+            int position = valueOffset;
+            data[position++] = 0x02;
+            data[position++] = 0x00;
 
             // The NetBIOS-style names are upper-cased with the invariant culture, so the result
             // does not depend on the machine's locale. The DNS names below are written as given.
             byte[] buf = Encoding.Unicode.GetBytes(Domain.ToUpper(CultureInfo.InvariantCulture));
-            data[valueLen++] = (byte)buf.Length;
-            data[valueLen++] = (byte)((buf.Length >> 8) & 0xff);
-            Buffer.BlockCopy(buf, 0, data, valueLen, buf.Length);
-            valueLen += buf.Length;
+            data[position++] = (byte)buf.Length;
+            data[position++] = (byte)((buf.Length >> 8) & 0xff);
+            Buffer.BlockCopy(buf, 0, data, position, buf.Length);
+            position += buf.Length;
 
-            data[valueLen++] = 0x01;
-            data[valueLen++] = 0x00;
+            data[position++] = 0x01;
+            data[position++] = 0x00;
 
             buf = Encoding.Unicode.GetBytes(Server.ToUpper(CultureInfo.InvariantCulture));
-            data[valueLen++] = (byte)buf.Length;
-            data[valueLen++] = (byte)((buf.Length >> 8) & 0xff);
-            Buffer.BlockCopy(buf, 0, data, valueLen, buf.Length);
-            valueLen += buf.Length;
+            data[position++] = (byte)buf.Length;
+            data[position++] = (byte)((buf.Length >> 8) & 0xff);
+            Buffer.BlockCopy(buf, 0, data, position, buf.Length);
+            position += buf.Length;
 
-            data[valueLen++] = 0x04;
-            data[valueLen++] = 0x00;
+            data[position++] = 0x04;
+            data[position++] = 0x00;
 
             buf = Encoding.Unicode.GetBytes(DNSDomain);
-            data[valueLen++] = (byte)buf.Length;
-            data[valueLen++] = (byte)((buf.Length >> 8) & 0xff);
-            Buffer.BlockCopy(buf, 0, data, valueLen, buf.Length);
-            valueLen += buf.Length;
+            data[position++] = (byte)buf.Length;
+            data[position++] = (byte)((buf.Length >> 8) & 0xff);
+            Buffer.BlockCopy(buf, 0, data, position, buf.Length);
+            position += buf.Length;
 
-            data[valueLen++] = 0x03;
-            data[valueLen++] = 0x00;
+            data[position++] = 0x03;
+            data[position++] = 0x00;
 
             buf = Encoding.Unicode.GetBytes(DNSServer);
-            data[valueLen++] = (byte)buf.Length;
-            data[valueLen++] = (byte)((buf.Length >> 8) & 0xff);
-            Buffer.BlockCopy(buf, 0, data, valueLen, buf.Length);
-            valueLen += buf.Length;
+            data[position++] = (byte)buf.Length;
+            data[position++] = (byte)((buf.Length >> 8) & 0xff);
+            Buffer.BlockCopy(buf, 0, data, position, buf.Length);
+            position += buf.Length;
         }
 
         public override string ToString() {
