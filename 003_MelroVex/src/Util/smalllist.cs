@@ -54,7 +54,7 @@ namespace MelroVex.Util
 
         #endregion
 
-        private SmallNode<T> next;                          // Next node in the chain
+        private SmallNode<T> first;                         // First node in the chain
         private SmallNode<T> current;                       // Current node in the chain
         private int length;                                 // Overall length of the chain
 
@@ -77,7 +77,7 @@ namespace MelroVex.Util
         
         public int IndexOf(T item)
         {
-            SmallNode<T> node = next;
+            SmallNode<T> node = first;
             int index = 0;
 
             do
@@ -97,7 +97,7 @@ namespace MelroVex.Util
         {
             get
             {
-                SmallNode<T> node = next;
+                SmallNode<T> node = first;
                 while (index >= 4096)
                 {
                     index -= 4096;
@@ -107,7 +107,7 @@ namespace MelroVex.Util
             }
             set
             {
-                SmallNode<T> node = next;
+                SmallNode<T> node = first;
                 while (index >= 4096)
                 {
                     index -= 4096;
@@ -124,7 +124,7 @@ namespace MelroVex.Util
         public void Clear()
         {
             SmallNode<T> node = new SmallNode<T>();
-            next = node;
+            first = node;
             current = node;
             length = 0;
         }
@@ -156,7 +156,7 @@ namespace MelroVex.Util
         /// <returns></returns>
         public IEnumerator<T> GetEnumerator()
         {
-            SmallNode<T> current = next;
+            SmallNode<T> current = first;
 
             for (int i = 0, j = 0; i < length; i++)
             {
@@ -171,7 +171,7 @@ namespace MelroVex.Util
 
         IEnumerator IEnumerable.GetEnumerator()
         {
-            SmallNode<T> current = next;
+            SmallNode<T> current = first;
 
             for (int i = 0, j = 0; i < length; i++)
             {
