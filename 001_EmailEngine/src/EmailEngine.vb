@@ -156,42 +156,42 @@ Public Class EmailEngine
     Private Shared Function InitializeEmailEngine() As Boolean
         Try
             'Read in arguments from the ini file.
-            Dim toDecrypt As String = GetINIText()
+            Dim iniText As String = GetINIText()
             ' Values below 1000 ms fall back to 30000 ms.
-            ServerTimer = GetINIValue(toDecrypt, "ServerTimer", "int", 30000)
+            ServerTimer = GetINIValue(iniText, "ServerTimer", "int", 30000)
             If ServerTimer < 1000 Then
                 ServerTimer = 30000
             End If
-            SMTPSocket.TIMEOUT = GetINIValue(toDecrypt, "ConnectTimeout", "int", 30000)
+            SMTPSocket.TIMEOUT = GetINIValue(iniText, "ConnectTimeout", "int", 30000)
             ' Below 1000 ms falls back to 20000, not the read default of 30000.
             If SMTPSocket.TIMEOUT < 1000 Then
                 SMTPSocket.TIMEOUT = 20000
             End If
-            DelayAfter = GetINIValue(toDecrypt, "DelayAfterSending", "int", 1000)
+            DelayAfter = GetINIValue(iniText, "DelayAfterSending", "int", 1000)
             If DelayAfter < 0 Then
                 DelayAfter = 1000
             End If
-            SMTPRecord.MAX_CONNECTIONS = GetINIValue(toDecrypt, "MaxConnections", "int", 2)
+            SMTPRecord.MAX_CONNECTIONS = GetINIValue(iniText, "MaxConnections", "int", 2)
             ' Allowed range is 1 to 8; anything else becomes 2.
             If SMTPRecord.MAX_CONNECTIONS < 1 OrElse SMTPRecord.MAX_CONNECTIONS > 8 Then
                 SMTPRecord.MAX_CONNECTIONS = 2
             End If
-            SendThreads = GetINIValue(toDecrypt, "SendThreads", "int", 2)
+            SendThreads = GetINIValue(iniText, "SendThreads", "int", 2)
             ' Allowed range is 1 to 20; anything else becomes 2.
             If SendThreads < 1 OrElse SendThreads > 20 Then
                 SendThreads = 2
             End If
-            SMTPRecord.MAX_RETRIES = GetINIValue(toDecrypt, "ConnectRetries", "int", 1)
+            SMTPRecord.MAX_RETRIES = GetINIValue(iniText, "ConnectRetries", "int", 1)
             If SMTPRecord.MAX_RETRIES < 0 Then
                 SMTPRecord.MAX_RETRIES = 1
             End If
-            SMTPRecord.SMTP_PORT = GetINIValue(toDecrypt, "SMTPPort", "int", 25)
+            SMTPRecord.SMTP_PORT = GetINIValue(iniText, "SMTPPort", "int", 25)
             If SMTPRecord.SMTP_PORT < 0 Then
                 SMTPRecord.SMTP_PORT = 25
             End If
             ' A server given with /s takes precedence over the ini file.
             If IsBlank(ServerName) Then
-                ServerName = GetINIValue(toDecrypt, "ServerName", "string", "")
+                ServerName = GetINIValue(iniText, "ServerName", "string", "")
                 If IsBlank(ServerName) Then
                     Log.LogError("Error: No SQL Server is specified.", False)
                     Return False
@@ -200,10 +200,10 @@ Public Class EmailEngine
 
             Log.InitializeLog()
 
-            CustomMailServer = GetINIValue(toDecrypt, "CustomMailServer", "string", "")
-            CustomMailUserName = GetINIValue(toDecrypt, "CustomMailUserName", "string", "")
-            CustomMailPassword = GetINIValue(toDecrypt, "CustomMailPassword", "string", "")
-            DomainFrom = GetINIValue(toDecrypt, "DomainFrom", "string", "")
+            CustomMailServer = GetINIValue(iniText, "CustomMailServer", "string", "")
+            CustomMailUserName = GetINIValue(iniText, "CustomMailUserName", "string", "")
+            CustomMailPassword = GetINIValue(iniText, "CustomMailPassword", "string", "")
+            DomainFrom = GetINIValue(iniText, "DomainFrom", "string", "")
             If IsBlank(CustomMailServer) AndAlso IsBlank(DomainFrom) Then
                 Log.LogError("Warning: No from domain specified.", False)
             End If
@@ -215,9 +215,9 @@ Public Class EmailEngine
                 ' -1 means the SSL key is absent or blank, and then SSL is on only for ports 587
                 ' or 465. Otherwise 1 or 0 comes from the parsed boolean, and a value that does
                 ' not parse becomes False. For example, no SSL key with port 587 turns SSL on.
-                Dim useSSL As Integer = IIf(IsBlank(GetINIValue(toDecrypt, "SSL", "string", "")), -1, 0)
+                Dim useSSL As Integer = IIf(IsBlank(GetINIValue(iniText, "SSL", "string", "")), -1, 0)
                 If useSSL = 0 Then
-                    useSSL = IIf(GetINIValue(toDecrypt, "SSL", "boolean", False), 1, 0)
+                    useSSL = IIf(GetINIValue(iniText, "SSL", "boolean", False), 1, 0)
                 End If
                 Email.sender.EnableSsl = (useSSL = -1 AndAlso (SMTPRecord.SMTP_PORT = 587 OrElse SMTPRecord.SMTP_PORT = 465)) OrElse useSSL = 1
                 Email.sender.DeliveryMethod = SmtpDeliveryMethod.Network
@@ -232,9 +232,9 @@ Public Class EmailEngine
                 Catch ex As NotImplementedException
                 End Try
             End If
-            Log.Logging = GetINIValue(toDecrypt, "LogToFile", "boolean", True)
-            SMTPRecord.LOG_VERBOSE = GetINIValue(toDecrypt, "LogVerbose", "boolean", False)
-            FromAddress = GetINIValue(toDecrypt, "FromEmailAddressOverride", "string", "")
+            Log.Logging = GetINIValue(iniText, "LogToFile", "boolean", True)
+            SMTPRecord.LOG_VERBOSE = GetINIValue(iniText, "LogVerbose", "boolean", False)
+            FromAddress = GetINIValue(iniText, "FromEmailAddressOverride", "string", "")
 
             'Print out initial listing of settings.
             Log.LogError("--------------------------------------------------", False)
@@ -297,7 +297,7 @@ Public Class EmailEngine
 
                     'Add in the databases context.
                     If IsBlank(Databases) Then
-                        Databases = GetINIValue(toDecrypt, "Databases", "string", "")
+                        Databases = GetINIValue(iniText, "Databases", "string", "")
                     End If
                     If Not IsBlank(Databases) Then
                         ' Databases is inserted verbatim into IN (...), so it must be a
