@@ -118,7 +118,7 @@ Public Class EmailEngine
 
                 If Not sender Is Nothing Then
                     For j As Integer = 0 To sender.Length - 1 Step 1
-                        If Not sender(j) Is Nothing AndAlso CType(sender(j), Thread).IsAlive Then
+                        If Not sender(j) Is Nothing AndAlso sender(j).IsAlive Then
                             failed = True
                         End If
                     Next
