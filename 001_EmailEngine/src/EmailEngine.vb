@@ -743,23 +743,23 @@ Public Class EmailEngine
         End Try
     End Function
 
-    Public Shared Function GetINIValue(ByVal text As String, ByVal Value As String, ByVal ConvertType As String, ByVal DefaultVal As Object) As Object
+    Public Shared Function GetINIValue(ByVal text As String, ByVal Key As String, ByVal ConvertType As String, ByVal DefaultVal As Object) As Object
         'Get the location of the value.
-        Dim ind As Integer = text.IndexOf(Value & "=", StringComparison.InvariantCultureIgnoreCase)
+        Dim ind As Integer = text.IndexOf(Key & "=", StringComparison.InvariantCultureIgnoreCase)
         If ind < 0 Then Return DefaultVal
 
         'Get the end of the value.
-        Dim e As Integer = text.IndexOf(Chr(13), ind)
-        Dim e2 As Integer = text.IndexOf(Chr(10), ind)
+        Dim crPos As Integer = text.IndexOf(Chr(13), ind)
+        Dim endPos As Integer = text.IndexOf(Chr(10), ind)
         ' The value ends at the first CR or LF after the key, whichever comes first, or at the end
         ' of the text. For example, "SMTPPort=587\r\n" yields "587".
-        e2 = IIf(e2 >= 0 AndAlso (e < 0 OrElse e2 < e), e2, e)
-        If e2 < 0 Then e2 = text.Length
+        endPos = IIf(endPos >= 0 AndAlso (crPos < 0 OrElse endPos < crPos), endPos, crPos)
+        If endPos < 0 Then endPos = text.Length
 
         'Read in the actual value from the string.
         Try
             ' The value is trimmed. An empty value or a failed conversion returns DefaultVal.
-            text = text.Substring(ind + Value.Length + 1, e2 - (ind + Value.Length + 1)).Trim()
+            text = text.Substring(ind + Key.Length + 1, endPos - (ind + Key.Length + 1)).Trim()
 
             If String.IsNullOrEmpty(text) Then
                 Return DefaultVal
