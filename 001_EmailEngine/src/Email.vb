@@ -336,9 +336,8 @@ Public Class Email
             socket = SMTPRecord.connect(domain)
 
             If socket Is Nothing Then
-                ' A missing connection waits one second (10,000,000 ticks) without using up a
-                ' retry.
-                Me.waitUntil = Date.Now.Ticks + 10000000 ' 1 second
+                ' A missing connection waits one second without using up a retry.
+                Me.waitUntil = Date.Now.Ticks + TimeSpan.TicksPerSecond
                 Return False
             ElseIf socket.errorCode = SMTPSocket.Status.ServiceUnavailable Then
                 Me.Retry(SHORT_DELAY)
