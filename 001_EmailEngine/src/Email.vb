@@ -320,8 +320,8 @@ Public Class Email
                 Throw Log.EmailError(String.Format("Could not send E-mail to domain ({0}). All recipients in this domain are unsendable.", domain))
             End If
 
-            Dim sRowsHTML As String
-            Dim sRowsPlain As String
+            Dim htmlBody As String
+            Dim plainBody As String
             Dim boundary As String
             Dim altBoundary As String
 
@@ -329,8 +329,8 @@ Public Class Email
             ' recipients.
             hasValidEmail = False
             SyncLock QuotedPrintable.RtfLock
-                sRowsHTML = QuotedPrintable.ConvertToHTML(Me.body)
-                sRowsPlain = QuotedPrintable.ConvertToText(Me.body)
+                htmlBody = QuotedPrintable.ConvertToHTML(Me.body)
+                plainBody = QuotedPrintable.ConvertToText(Me.body)
             End SyncLock
 
             socket = SMTPRecord.connect(domain)
@@ -514,7 +514,7 @@ Public Class Email
                     Return Me.Retry(SHORT_DELAY)
                 End If
 
-                If Not socket.send(sRowsPlain, True) Then
+                If Not socket.send(plainBody, True) Then
                     Return Me.Retry(SHORT_DELAY)
                 End If
 
@@ -529,7 +529,7 @@ Public Class Email
                     Return Me.Retry(SHORT_DELAY)
                 End If
 
-                If Not socket.send(sRowsHTML, True) Then
+                If Not socket.send(htmlBody, True) Then
                     Return Me.Retry(SHORT_DELAY)
                 End If
 
