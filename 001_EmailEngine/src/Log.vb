@@ -6,10 +6,9 @@ Imports System.Threading
 ''' </summary>
 Public Class Log
     ''' <summary>
-    ''' Holds the directory of the executing assembly, not a file name, and also serves as the lock
-    ''' for every write.
+    ''' Holds the directory of the executing assembly and also serves as the lock for every write.
     ''' </summary>
-    Private Shared LogFile As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
+    Private Shared LogFolder As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
     Public Shared Logging As Boolean = True
     Private Shared ServerName As String = ""
 
@@ -20,7 +19,7 @@ Public Class Log
             ' Slashes are removed first, so "HOST\INSTANCE" becomes "HOSTINSTANCE". With no server
             ' name nothing is deleted, and a file that cannot be deleted is skipped.
             If Not String.IsNullOrEmpty(ServerName) Then
-                Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(LogFile, FileIO.SearchOption.SearchTopLevelOnly, ServerName & "???.txt")
+                Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(LogFolder, FileIO.SearchOption.SearchTopLevelOnly, ServerName & "???.txt")
                 For Each filename As String In files
                     Try
                         ' Should delete all old logs, unless in use.
@@ -42,11 +41,11 @@ Public Class Log
         End If
         If Not rethrow Then
             ' primitive file logging
-            SyncLock (LogFile)
+            SyncLock (LogFolder)
                 msg = String.Format("[{0}] - {1}", Date.Now.ToString("MM/dd/yy HH:mm:ss"), msg)
                 ' An unnamed thread (Name is Nothing, which equals "" here) adds no suffix. A
                 ' thread named "Worker" writes to a file ending in "-Worker.txt".
-                Dim file As String = LogFile & "\" & EmailEngine.IsBlank(ServerName, "Log") & IIf(Thread.CurrentThread.Name = "", "", "-" & Thread.CurrentThread.Name) & ".txt"
+                Dim file As String = LogFolder & "\" & EmailEngine.IsBlank(ServerName, "Log") & IIf(Thread.CurrentThread.Name = "", "", "-" & Thread.CurrentThread.Name) & ".txt"
                 My.Computer.FileSystem.WriteAllText(file, msg & vbCrLf, True)
                 Console.WriteLine(msg)
             End SyncLock
@@ -60,12 +59,12 @@ Public Class Log
         End If
         If Not rethrow Then
             ' primitive file logging
-            SyncLock (LogFile)
+            SyncLock (LogFolder)
                 ' Exceptions with an empty message are not logged.
                 If ex.Message = String.Empty Then
                     Return
                 End If
-                Dim file As String = LogFile & "\" & EmailEngine.IsBlank(ServerName, "Log") & IIf(Thread.CurrentThread.Name = "", "", "-" & Thread.CurrentThread.Name) & ".txt"
+                Dim file As String = LogFolder & "\" & EmailEngine.IsBlank(ServerName, "Log") & IIf(Thread.CurrentThread.Name = "", "", "-" & Thread.CurrentThread.Name) & ".txt"
                 Dim msg As String = ""
                 ' Exceptions from EmailError log only their message. Any other exception logs
                 ' ToString, including its type and stack trace.
