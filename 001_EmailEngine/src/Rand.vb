@@ -14,7 +14,7 @@ Friend Class Rand
 
     'Seed this random number object with a known value
     Public Sub setSeed(ByVal seed As Integer)
-        seed = seed Xor CInt(seed >> 15)
+        seed = seed Xor (seed >> 15)
         ' The warm-up loop below runs (seed And &H7FFF) + 1 times, at most 32768.
         value = &H9417B3AF Xor seed
 
@@ -30,14 +30,14 @@ Friend Class Rand
         Dim v1, v2 As Integer
         v1 = value - twist
         v1 = (v1 Xor v1 << 7) Xor twist
-        v1 = v1 Xor CInt(value >> 10) Xor mix
+        v1 = v1 Xor (value >> 10) Xor mix
 
         mix = mix Xor (twist << 3) Xor value
         v2 = twist - mix
-        twist = twist Xor CInt(value >> 9) Xor v1
+        twist = twist Xor (value >> 9) Xor v1
         v2 = v2 Xor (twist << 3) Xor mix
 
-        v2 = (v2 Xor CInt(v1 >> 11)) Xor twist
+        v2 = (v2 Xor (v1 >> 11)) Xor twist
 
         value = value + v2
 
