@@ -72,8 +72,8 @@ Public Class EmailHeader
             Next
 
             'Truncate error message to 1000 chars; ExecuteNonQuery escapes it. tblSYS_Emails.ErrorMessage is varchar(1000)
-            Dim escErrorMsg As String = errorMsg.ToString
-            escErrorMsg = escErrorMsg.Substring(0, Math.Min(escErrorMsg.Length, 1000))
+            Dim errorText As String = errorMsg.ToString
+            errorText = errorText.Substring(0, Math.Min(errorText.Length, 1000))
 
             ' Only the first email's row is written. For example, three emails with IDs 7, 8 and 9
             ' update row 7 alone.
@@ -87,7 +87,7 @@ Public Class EmailHeader
                     Case Email.SendStatus.InProgress
                         srv.ExecuteNonQuery("UPDATE [{0}].dbo.tblSYS_Emails SET SendStatus = {1} WHERE ID = {2}", database, CInt(sendStatus), id)
                     Case Else
-                        srv.ExecuteNonQuery("UPDATE [{0}].dbo.tblSYS_Emails SET DateSent = GetDate(),SendStatus = {1},ErrorMessage = '{2}' WHERE ID = {3}", database, CInt(sendStatus), escErrorMsg, id)
+                        srv.ExecuteNonQuery("UPDATE [{0}].dbo.tblSYS_Emails SET DateSent = GetDate(),SendStatus = {1},ErrorMessage = '{2}' WHERE ID = {3}", database, CInt(sendStatus), errorText, id)
                 End Select
             Catch ex As Exception
                 success = False
