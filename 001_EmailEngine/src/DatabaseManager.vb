@@ -28,7 +28,7 @@ Public Class DatabaseManager
 	End Sub
 
 	Private Sub Login(ByVal ServerName As String, ByVal Database As String, ByVal UserName As String, ByVal Password As String)
-		Dim ID As String
+		Dim authentication As String
 
 		_SQLServer = ServerName
 		_SQLUser = UserName
@@ -46,11 +46,11 @@ Public Class DatabaseManager
 		End If
 
 
-		ID = IIf(String.IsNullOrEmpty(_SQLUser), _
+		authentication = IIf(String.IsNullOrEmpty(_SQLUser), _
 		 "Integrated Security=SSPI", _
 		 String.Format("User ID={0};Password={1}", _SQLUser, _SQLPW))
 
-		_SQLData = New SqlDataAdapter("", String.Format("Data Source={0};Persist Security Info=True;{1}", _SQLServer, ID))
+		_SQLData = New SqlDataAdapter("", String.Format("Data Source={0};Persist Security Info=True;{1}", _SQLServer, authentication))
 		SetupCommand(_SQLData.DeleteCommand)
 		SetupCommand(_SQLData.InsertCommand)
 		SetupCommand(_SQLData.SelectCommand)
